@@ -1,0 +1,172 @@
+Imports Microsoft.SharePoint
+
+Public Class Form1
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        BuildClass()
+    End Sub
+
+    Public Sub BuildClass()
+        Me.ClassBuilder(SiteURL.Text, SubSite.Text, ListName.Text, ViewName.Text)
+    End Sub
+
+    Public Sub ClassBuilder(ByVal SiteUrl As String, ByVal SubSite As String, ByVal ListName As String, ByVal ViewName As String)
+        ' vQ holds one double-quote character, used to quote names in the CAML and in the
+        ' generated code.
+        Dim vQ As String = """"
+        Dim sqlxml As String = ""
+        Dim query As New SPQuery
+        Dim wf As SPField
+
+        Dim vT As String = ""
+        Dim mClass As String = ""
+
+        sqlxml &= "<Query>"
+        sqlxml &= "<Where>"
+        sqlxml &= "<IsNull>"
+        sqlxml &= "<FieldRef Name=" & vQ & "ID" & vQ & "/>"
+        sqlxml &= "</IsNull>"
+        sqlxml &= "</Where>"
+        sqlxml &= "</Query>"
+
+        Dim oSite As New SPSite(SiteUrl)
+        Dim oRoot As SPWeb = oSite.RootWeb
+        Dim sSub As String = SubSite
+        Dim oWeb As SPWeb = oSite.AllWebs(sSub)
+
+        MsgBox(SiteUrl & vbNewLine & oRoot.Url & vbNewLine & sSub)
+
+        Dim oMyList As SPList = oWeb.Lists(ListName)
+        Dim itemCollection As SPListItemCollection
+
+        query.Query = sqlxml
+        ' At most one item is returned.
+        query.RowLimit = 1
+        itemCollection = oMyList.GetItems(query)
+
+        ' Only spaces are replaced, e.g. "Customer Orders" becomes "Customer_Orders". Other
+        ' characters pass through unchanged.
+        Dim vClassName As String = Replace(oMyList.Title, " ", "_")
+
+        vT += "'------------------------------------------------------------------------------" & vbNewLine
+        vT += "' Class Definition for Sharepoint List: " & oMyList.Title & vbNewLine
+        vT += "' Site   : " & oWeb.Url & vbNewLine
+
+        vT += "' Date   :" & DateAndTime.Now.Date.ToShortDateString & vbNewLine
+        vT += "' Author :" & vbNewLine
+        vT += "'------------------------------------------------------------------------------" & vbNewLine
+
+        vT += "Public Class " & vClassName & vbNewLine
+        vT += "       Inherits SharepointDAL.List" & vbNewLine
+
+        Select Case cbBuildOption.SelectedIndex
+            Case 0
+                mClass = "InterfaceMode.Public"
+
+                For Each wf In oMyList.Fields
+                    With wf
+                        ' Only fields the list adds itself are emitted, plus ID and Title, which
+                        ' come from the base type but are always kept.
+                        If Not .FromBaseType Or .InternalName = "ID" Or .InternalName = "Title" Then
+                            ' The generated code names SharepointDAL.SPFieldType.<TypeAsString>,
+                            ' so it compiles only if that type has a member with that exact name.
+                            vT += "   Public " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
+                        End If
+                    End With
+                Next
+
+            Case 1
+
+            Case 2
+
+            Case 3
+
+            Case 4
+                mClass = "InterfaceMode.Property"
+
+                For Each wf In oMyList.Fields
+                    With wf
+                        If Not .FromBaseType Or .InternalName = "ID" Or .InternalName = "Title" Then
+                            vT += "   Private p" & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .InternalName & vQ & ")" & vbNewLine
+                        End If
+                    End With
+                Next
+                ' Backing fields are all written before any property. This filter must match the
+                ' one above so that every property finds its "p" field.
+                For Each wf In oMyList.Fields
+                    With wf
+                        If Not .FromBaseType Or .InternalName = "ID" Or .InternalName = "Title" Then
+                            ' Identifiers differ only where spaces were, so titles "A B" and "A_B"
+                            ' both become "A_B" and collide in the generated class.
+                            Dim vName As String = Replace(.Title, " ", "_")
+                            vT += "   Property " & vName & " as New SharepointDAL.Field" & vbNewLine
+                            vT += "       Get" & vbNewLine
+                            vT += "           " & vName & " = p" & vName & vbNewLine
+                            vT += "       End Get" & vbNewLine
+                            vT += "       Set(ByVal value As SharepointDAL.Field)" & vbNewLine
+                            vT += "           p" & vName & " = " & vName & vbNewLine
+                            vT += "       End Set" & vbNewLine
+                            vT += "   End Property" & vbNewLine
+                        End If
+                    End With
+                Next
+
+        End Select
+
+        vT += "Sub New" & vbNewLine
+        vT += "   ListName=" & vQ & oMyList.Title & vQ & vbNewLine
+        vT += "   MyClass.InterfaceMode=" & mClass & vbNewLine
+        vT += "End Sub" & vbNewLine
+        vT += "End Class" & vbNewLine
+        vT += vbNewLine
+
+
+        TextBox1.Text = vT
+
+    End Sub
+
+    ''' <summary>
+    ''' Columns come from the first item's fields. An empty collection gives a table with no name
+    ''' and no columns.
+    ''' </summary>
+    Private Function xCreateDataTableFromListItemCollection(ByVal itemCollection As SPListItemCollection) As DataTable
+
+        Dim dt As New DataTable
+
+        If itemCollection.Count > 0 Then
+            dt.TableName = itemCollection.Item(0).ParentList.Title
+        End If
+
+        If itemCollection.Count > 0 Then
+            Dim sp_col As SPField
+
+            For Each sp_col In itemCollection.Item(0).Fields
+                Dim dc As New DataColumn(sp_col.InternalName)
+                dt.Columns.Add(dc)
+            Next
+
+            Dim item As SPListItem
+            For Each item In itemCollection
+                Dim dr As DataRow = dt.NewRow()
+                Dim cfield As SPField
+
+                For Each cfield In item.Fields
+                    ' A value that cannot be assigned is skipped and its cell keeps the default
+                    ' value.
+                    Try
+                        dr.Item(cfield.InternalName) = item.Item(cfield.InternalName)
+                    Catch
+                    End Try
+                Next
+
+                dt.Rows.Add(dr)
+            Next
+        End If
+        Return dt
+    End Function
+
+
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Without this, SelectedIndex is -1 and no build case matches.
+        cbBuildOption.SelectedIndex = 0
+    End Sub
+End Class
