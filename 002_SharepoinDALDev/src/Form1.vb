@@ -11,7 +11,7 @@ Public Class Form1
 
         Public Sub New()
             ListName = "Shared Documents" 'ListName è il nome della lista in sharepoint
-            InterfaceMode = SharepointDAL.InterfaceModeEnum.Collection
+            InterfaceMode = SharepointDAL.InterfaceModeEnum.Public
             'Con questa modalità l'interfaccia della lista, ovvero i campi e le proprietà, si comporta come una collection e può essere direttamente bindata ad un controllo(ad esempio DataGridView)
             'Con l'altra modalità( List) la modifica dei valori della lista è di tipo tradizionale, con get e set sul database perchè cambiano in tempo reale.
             'DA NOTARE COME I VALORI DEI CAMPI SIANO RECUPERABILI ANCHE DOPO L'UPDATE. AD ES: Id.value, Numebr = numbervalue, etc...
@@ -27,7 +27,7 @@ Public Class Form1
 
         Public Sub New()
             ListName = "Sedi Lavoro" 'ListName è il nome della lista in sharepoint
-            InterfaceMode = SharepointDAL.InterfaceModeEnum.Manual
+            InterfaceMode = SharepointDAL.InterfaceModeEnum.Private
         End Sub
 
         Public Sub UpdateItem(ByVal Item As X_Sedi_Lavoro)
@@ -93,7 +93,7 @@ Public Class Form1
 
 
         Public Sub New()
-            InterfaceMode = SharepointDAL.InterfaceModeEnum.Manual
+            InterfaceMode = SharepointDAL.InterfaceModeEnum.Private
             ListName = "Sedi Lavoro" 'ListName è il nome della lista in sharepoint
         End Sub
 
@@ -154,16 +154,16 @@ Public Class Form1
 
         ' This replaces the "Shared Documents" name set in the TESTLIST constructor.
         x.ListName = "TestList"
-        x.Init("http://sharepoint.example")
+        x.Init("http://sharepoint.example", "")
         ' TextBox1 is the upper bound and TextBox2 the lower one. For example, 500 and 100 select
         ' Number from 100 to 500. If TextBox2 is greater than TextBox1, both conditions cannot
         ' hold, so nothing matches.
-        myWhereGroupField.Add(x.Number, ComparisionOperator.Minor_Than_Equal_To, TextBox1.Text, LogicOperator.AND_)
-        myWhereGroupField.Add(x.Number, ComparisionOperator.Major_Than_Equal_To, TextBox2.Text, LogicOperator.AND_)
+        myWhereGroupField.Add(x.Number, ComparisionOperator.LessThanOrEqualTo, TextBox1.Text, LogicOperator.[AND])
+        myWhereGroupField.Add(x.Number, ComparisionOperator.GreaterThanOrEqualTo, TextBox2.Text, LogicOperator.[AND])
         ' Clearing runs before the new group is added, so each Load starts from this click's
         ' conditions only.
         x.CAMLQuery.Clear()
-        x.CAMLQuery.WhereFieldsGroup.Add(myWhereGroupField, SharepointDAL.LogicOperator.AND_)
+        x.CAMLQuery.WhereFieldsGroup.Add(myWhereGroupField, SharepointDAL.LogicOperator.[AND])
         PagingInfo = x.CAMLQuery.BuildCAMLQueryString()
 
         x.Paged = True

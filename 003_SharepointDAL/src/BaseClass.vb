@@ -32,15 +32,15 @@ Public Class BaseClass
         mException = Nothing
     End Sub
     ''' <summary>
-    ''' Keeps only the latest error. Exception must not be Nothing, since its Message is read.
-    ''' Example: context "Field.LoadLookupValues", message "Bad" and exception text "Oops" give
-    ''' "Field.LoadLookupValues. Bad. Exception: Oops".
+    ''' Keeps only the latest error. Example: context "Field.LoadLookupValues", message "Bad" and
+    ''' exception text "Oops" give "Field.LoadLookupValues. Bad. Exception: Oops"; with no
+    ''' exception the text ends at "Bad. Exception: ".
     ''' </summary>
     Friend Sub SetError(ByVal Exception As System.Exception, ByVal ErrorCode As Integer, _
         ByVal Context As String, ByVal ErrorMessage As String)
         If (Trim(Context) = "") Then Context = "No Context"
         mErrorCode = ErrorCode
-        mErrorMessage = Context & ". " & ErrorMessage & ". Exception: " & Exception.Message
+        mErrorMessage = Context & ". " & ErrorMessage & ". Exception: " & Exception?.Message
         mException = Exception
     End Sub
 End Class

@@ -27,13 +27,13 @@ Public Class List
     Public _SPListItem As SPListItem '               ' SharePoint ListItem class
     Public _SPQuery As New SPQuery '                 ' SharePoint Query Class
     Public InsertMode As Boolean = False '           ' Inser mode (Not implemented at moment. Exist a bug)
-    Public InterfaceMode As InterfaceModeEnum = InterfaceModeEnum.Public ' Public, Private or Mixed interface
+    Public InterfaceMode As InterfaceModeEnum = InterfaceModeEnum.Public ' Public fields, Property members or Private (any access) fields
     Public BaseType As SPBaseType = SPBaseType.Unused '               ' List base type 
     ''' <summary>
     ''' Items per query page. Without paging this is also the most items read.
     ''' </summary>
     Public RowLimit As Integer = 500 'Records form extracted on each Reader.ExecuteQuery
-    Public FieldsCollection As FieldsCollection
+    Public FieldsCollection As Fields
     Public IncludeLookUpValuesInDataTable As Boolean = False
     Public DataTable As DataTable
 
@@ -313,6 +313,7 @@ Public Class List
         End If
         Try
             _SPListItem = _SPList.GetItemById(ItemID)
+            mCurrentItem = 1
             GetCurrentItem()
         Catch ex As Exception
             SetError(ex, [Err].Number, "List.GetItemByID", "ID = " & ItemID)
@@ -658,7 +659,7 @@ Public Class List
                                 ' order.
                                 _SPListItem.Item(ofield.InternalName) = CDate(ofield.Value)
 
-                            Case SPFieldType.ErrorType
+                            Case SPFieldType.[Error]
                                 _SPListItem.Item(ofield.InternalName) = ofield.Value
 
                             Case SPFieldType.File
@@ -1111,7 +1112,7 @@ Public Class List
                 myType = System.Type.GetType("System.Decimal")
             Case SPFieldType.DateTime
                 myType = System.Type.GetType("System.DateTime")
-            Case SPFieldType.ErrorType
+            Case SPFieldType.[Error]
             Case SPFieldType.File
             Case SPFieldType.GridChoice
             Case SPFieldType.Guid
@@ -1158,7 +1159,7 @@ Public Class List
             Case SPFieldType.CrossProjectLink
             Case SPFieldType.Currency
             Case SPFieldType.DateTime
-            Case SPFieldType.ErrorType
+            Case SPFieldType.[Error]
             Case SPFieldType.File
             Case SPFieldType.GridChoice
             Case SPFieldType.Guid
@@ -1441,7 +1442,7 @@ Public Class List
 
                         Case SPFieldType.DateTime
                             myrow.Item(FieldInternalName) = sLookUpValue
-                        Case SPFieldType.ErrorType
+                        Case SPFieldType.[Error]
                             myrow.Item(FieldInternalName) = sLookUpValue
                         Case SPFieldType.File
                             myrow.Item(FieldInternalName) = sLookUpValue
@@ -1614,7 +1615,7 @@ Public Class List
                                 Else
                                     outcontrolvalue = ""
                                 End If
-                            Case SPFieldType.ErrorType
+                            Case SPFieldType.[Error]
                             Case SPFieldType.File
                             Case SPFieldType.GridChoice
                             Case SPFieldType.Guid
@@ -1700,7 +1701,7 @@ Public Class List
                                 Else
                                     BoundField.Value = 0
                                 End If
-                            Case SPFieldType.ErrorType
+                            Case SPFieldType.[Error]
                             Case SPFieldType.File
                             Case SPFieldType.GridChoice
                             Case SPFieldType.Guid
@@ -1743,7 +1744,7 @@ Public Class List
         Try
             If PrivateContext Then
                 _SPSite = New SPSite(ListUrl)
-                _SPWeb = _SPSite.OpenWeb(Replace(Mid(ListUrl, 1, InStrRev(ListUrl, "/") - 1), "http://", ""))
+                _SPWeb = _SPSite.OpenWeb()
             End If
             _SPList = _SPWeb.GetList(ListUrl)
             ' Allows writes through this web during GET requests.
@@ -2030,7 +2031,18 @@ Public Class List
     End Function
     Public Function RemoveItemLevelPermissions(ByVal setSPWeb As SPWeb, ByVal setListItem As SPListItem, ByVal RemoveAllExcept As String) As Integer
         ResetError()
+        ' RemoveAllExcept has the "id;#name" form of assignedTo above, so "12;#Name" keeps user 12.
+        Dim keepUser As SPUser = setSPWeb.SiteUsers.GetByID(Int32.Parse(RemoveAllExcept.Substring(0, RemoveAllExcept.IndexOf(";"))))
 
+        If setListItem.HasUniqueRoleAssignments = False Then
+            setListItem.BreakRoleInheritance(True)
+        End If
+
+        For i As Integer = setListItem.RoleAssignments.Count - 1 To 0 Step -1
+            If setListItem.RoleAssignments(i).Member.LoginName <> keepUser.LoginName Then
+                setListItem.RoleAssignments.Remove(i)
+            End If
+        Next
     End Function
 
     ''' <summary>
@@ -2125,7 +2137,7 @@ Public Class List
                     Case SPFieldType.CrossProjectLink
                     Case SPFieldType.Currency
                     Case SPFieldType.DateTime
-                    Case SPFieldType.ErrorType
+                    Case SPFieldType.[Error]
                     Case SPFieldType.File
                     Case SPFieldType.GridChoice
                     Case SPFieldType.Guid
@@ -2269,16 +2281,18 @@ Public Class List
         Dim oField As Field
 
         ResetError()
-        Me.FieldsCollection = New FieldsCollection
+        Me.FieldsCollection = New Fields
 
         Select Case InterfaceMode
-            Case InterfaceModeEnum.Public
+            Case InterfaceModeEnum.Property
                 mRefPropertiesInfo = rGetProperties(Me)
                 ReDim aReflFieldInfo2(mRefPropertiesInfo.Length)
                 For Each mRefPropertyInfo In mRefPropertiesInfo
                     ' Matches any property whose type is named Field, compared case-insensitively.
                     If UCase(mRefPropertyInfo.PropertyType.Name) = "FIELD" Then
                         oField = CallByName(Me, mRefPropertyInfo.Name, CallType.Get)
+                        oField._List = Me
+                        Me.FieldsCollection.Add(oField)
 
                         mFieldsList = mFieldsList & oField.InternalName & ","
 
@@ -2286,7 +2300,7 @@ Public Class List
                     End If
                     i += 1
                 Next
-            Case InterfaceModeEnum.Private, InterfaceModeEnum.Mixed
+            Case InterfaceModeEnum.Private, InterfaceModeEnum.Public
                 mRefFieldsInfo = rGetFields(Me)
                 ReDim aReflFieldInfo2(mRefFieldsInfo.Length)
                 For Each mRefFieldInfo In mRefFieldsInfo
@@ -2295,7 +2309,7 @@ Public Class List
                         Select Case InterfaceMode
                             Case InterfaceModeEnum.Private
                                 ' Private mode reads the member by reflection, including
-                                ' non-public ones. Mixed mode uses CallByName, which goes through
+                                ' non-public ones. Public mode uses CallByName, which goes through
                                 ' late binding.
                                 Dim myFInfo As System.Reflection.FieldInfo = Me.GetType().GetField(mRefFieldInfo.Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
 
