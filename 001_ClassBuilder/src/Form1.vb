@@ -59,8 +59,11 @@ Public Class Form1
         vT += "       Inherits SharepointDAL.List" & vbNewLine
 
         Select Case cbBuildOption.SelectedIndex
-            Case 0
-                mClass = "InterfaceMode.Public"
+            Case 0, 1, 2, 3
+                ' Options 0 and 1 write Public members, 2 and 3 Private ones; 1 and 3 set the
+                ' Field's properties in a With block instead of its constructor.
+                Dim vAccess As String = IIf(cbBuildOption.SelectedIndex < 2, "Public", "Private")
+                mClass = "InterfaceMode." & vAccess
 
                 For Each wf In oMyList.Fields
                     With wf
@@ -69,16 +72,14 @@ Public Class Form1
                         If Not .FromBaseType Or .InternalName = "ID" Or .InternalName = "Title" Then
                             ' The generated code names SharepointDAL.SPFieldType.<TypeAsString>,
                             ' so it compiles only if that type has a member with that exact name.
-                            vT += "   Public " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
+                            If cbBuildOption.SelectedIndex Mod 2 = 0 Then
+                                vT += "   " & vAccess & " " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
+                            Else
+                                vT += "   " & vAccess & " " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field With {.Title = " & vQ & .Title & vQ & ", .InternalName = " & vQ & .InternalName & vQ & ", .Type = SharepointDAL.SPFieldType." & .TypeAsString & "}" & vbNewLine
+                            End If
                         End If
                     End With
                 Next
-
-            Case 1
-
-            Case 2
-
-            Case 3
 
             Case 4
                 mClass = "InterfaceMode.Property"
@@ -86,7 +87,7 @@ Public Class Form1
                 For Each wf In oMyList.Fields
                     With wf
                         If Not .FromBaseType Or .InternalName = "ID" Or .InternalName = "Title" Then
-                            vT += "   Private p" & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .InternalName & vQ & ")" & vbNewLine
+                            vT += "   Private p" & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
                         End If
                     End With
                 Next
@@ -98,12 +99,12 @@ Public Class Form1
                             ' Identifiers differ only where spaces were, so titles "A B" and "A_B"
                             ' both become "A_B" and collide in the generated class.
                             Dim vName As String = Replace(.Title, " ", "_")
-                            vT += "   Property " & vName & " as New SharepointDAL.Field" & vbNewLine
+                            vT += "   Property " & vName & " as SharepointDAL.Field" & vbNewLine
                             vT += "       Get" & vbNewLine
                             vT += "           " & vName & " = p" & vName & vbNewLine
                             vT += "       End Get" & vbNewLine
                             vT += "       Set(ByVal value As SharepointDAL.Field)" & vbNewLine
-                            vT += "           p" & vName & " = " & vName & vbNewLine
+                            vT += "           p" & vName & " = value" & vbNewLine
                             vT += "       End Set" & vbNewLine
                             vT += "   End Property" & vbNewLine
                         End If
