@@ -525,7 +525,7 @@ Public Class List
         Next
 
         sFields = Mid(sFields, 1, Len(sFields) - 1)
-        sFields &= " FROM ALLUSERDATA WHERE USERDATA.TP_LISTID ='" & _SPList.ID.ToString & "'"
+        sFields &= " FROM ALLUSERDATA WHERE ALLUSERDATA.TP_LISTID ='" & _SPList.ID.ToString & "'"
         XmlDocSource = Nothing
 
         Return sFields
@@ -834,9 +834,8 @@ Public Class List
                 GetCurrentItem()
             End If
         Else
-            ' In add state the new item is removed from the collection by its ID. Otherwise the
-            ' current item is reloaded, discarding changes made to the field values.
-            _SPListItemCollection.DeleteItemById(_SPListItem.ID)
+            ' In add state no item exists yet (Update creates it), so only the add state is left.
+            ' Otherwise the current item is reloaded, discarding changes made to the field values.
             mAddNewState = False
         End If
     End Sub
@@ -1302,6 +1301,8 @@ Public Class List
     Private Sub GetDataTableReadData()
         Dim bPaged As Boolean = True
         CreateQuery()
+        mCurrentPage = 0
+        mGetDataTableCancel = False
 
         Try
 
@@ -1747,6 +1748,7 @@ Public Class List
                 _SPWeb = _SPSite.OpenWeb()
             End If
             _SPList = _SPWeb.GetList(ListUrl)
+            BaseType = _SPList.BaseType
             ' Allows writes through this web during GET requests.
             _SPWeb.AllowUnsafeUpdates = True
 
@@ -1912,7 +1914,7 @@ Public Class List
         _SPListItemCollection = Nothing
         _SPQuery = Nothing
         _SPQuery = New SPQuery
-        Dim oWhereFields As WhereFields
+        Dim oWhereFields As WhereFields = Nothing
 
         ' The content type filter is added only when ContentType is set and the list allows
         ' content types. It uses the field found in GetSPFields.
@@ -1920,6 +1922,7 @@ Public Class List
             If mContentTypeField IsNot Nothing Then
                 oWhereFields = New WhereFields
                 oWhereFields.Add(mContentTypeField, ComparisionOperator.Equals, mContentType, LogicOperator.AND)
+                If mCAMLQuery.WhereFieldsGroup.Count > 0 Then mCAMLQuery.WhereFieldsGroup.Items(mCAMLQuery.WhereFieldsGroup.Count - 1).LogicOperator = LogicOperator.AND
                 mCAMLQuery.WhereFieldsGroup.Add(oWhereFields, LogicOperator.AND) 'global logic is AND. Fields inside group are IN/OR
             End If
         End If
@@ -1929,6 +1932,8 @@ Public Class List
         Else
             _SPQuery.Query = CAMLQueryString
         End If
+        ' The content type group serves this query only, so the next one does not add it twice.
+        If oWhereFields IsNot Nothing Then mCAMLQuery.WhereFieldsGroup.RemoveAt(mCAMLQuery.WhereFieldsGroup.Count - 1)
 
         If _SPQuery.Query = "" Then
             ' The fallback matches every item, since every item has an ID.

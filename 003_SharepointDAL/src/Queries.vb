@@ -354,20 +354,21 @@ Public Class CAMLQuery
                         If sSelectedAndEndLogicalOperator = .LogicOperator Then
                             oCurrentWhereFields.Add(oWhereField)
                         Else
-                            ' The first block is appended bare. Later blocks are wrapped in the
-                            ' tags of the current field's operator.
+                            ' The first block is appended bare. A later block and the text before
+                            ' it go together inside the tags of that block's operator.
                             If Not sSubFilter = "" Then
-                                sSubFilter &= Me.sLogicsOperators(CInt(.LogicOperator)) & Me.BuildCAMLBlock(oCurrentWhereFields) & Me.cLogicsOperators(CInt(.LogicOperator))
+                                sSubFilter = Me.sLogicsOperators(CInt(sSelectedAndEndLogicalOperator)) & sSubFilter & Me.BuildCAMLBlock(oCurrentWhereFields) & Me.cLogicsOperators(CInt(sSelectedAndEndLogicalOperator))
                             Else
                                 sSubFilter &= Me.BuildCAMLBlock(oCurrentWhereFields)
                             End If
                             oCurrentWhereFields.Clear()
                             oCurrentWhereFields.Add(oWhereField)
+                            sSelectedAndEndLogicalOperator = .LogicOperator
                         End If
                         ' The last field flushes whatever block is still open.
                         If iFieldOrdinalPosition = (oWhereFields.Count - 1) Then
                             If Not sSubFilter = "" Then
-                                sSubFilter &= Me.sLogicsOperators(CInt(.LogicOperator)) & Me.BuildCAMLBlock(oCurrentWhereFields) & Me.cLogicsOperators(CInt(.LogicOperator))
+                                sSubFilter = Me.sLogicsOperators(CInt(.LogicOperator)) & sSubFilter & Me.BuildCAMLBlock(oCurrentWhereFields) & Me.cLogicsOperators(CInt(.LogicOperator))
                             Else
                                 sSubFilter &= Me.BuildCAMLBlock(oCurrentWhereFields)
                             End If
@@ -376,8 +377,8 @@ Public Class CAMLQuery
 
                     End With
                     iFieldOrdinalPosition += 1
-                    sFilter &= sSubFilter
                 Loop
+                sFilter &= sSubFilter
             Loop
             Dim sLogicOperator As String = ""
             ' Closes group tags in reverse order of opening, and the last group adds "". Example:

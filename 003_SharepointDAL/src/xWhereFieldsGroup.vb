@@ -130,9 +130,9 @@ Public Class xWhereFieldsGroup
 
                     'Add the contents of the temporary content string to the main CAML string
                     If Not whereStmt = "" Then
-                        ' The first block goes in bare. Later blocks go between the opening and
-                        ' closing tags of the current field's logic operator.
-                        whereStmt = whereStmt + sLogicsOperators(current.LogicOperator) + BuildCAMLBlock(TempFields) + cLogicsOperators(current.LogicOperator)
+                        ' The first block goes in bare. A later block and the statement before
+                        ' it go together inside the tags of the current field's logic operator.
+                        whereStmt = sLogicsOperators(current.LogicOperator) + whereStmt + BuildCAMLBlock(TempFields) + cLogicsOperators(current.LogicOperator)
 
                     Else
 
@@ -151,7 +151,7 @@ Public Class xWhereFieldsGroup
                     'Add the contents of the temporary content string to the main CAML string
                     If Not whereStmt = "" Then
 
-                        whereStmt = whereStmt + sLogicsOperators(current.LogicOperator) + BuildCAMLBlock(TempFields) + cLogicsOperators(current.LogicOperator)
+                        whereStmt = sLogicsOperators(current.LogicOperator) + whereStmt + BuildCAMLBlock(TempFields) + cLogicsOperators(current.LogicOperator)
 
                     Else
 

@@ -195,10 +195,4 @@ Public Class SPListItemCollection
         mItems(iIndex).Delete()
         mItems.RemoveAt(iIndex)
     End Sub
-    ''' <summary>Deletes the item with that ID from the list and from this collection; an unsaved item has ID 0.</summary>
-    Public Sub DeleteItemById(ByVal id As Integer)
-        Dim index As Integer = mItems.FindIndex(Function(i) i.ID = id)
-        If index < 0 Then Throw New ArgumentException("Item does not exist: " & id)
-        Delete(index)
-    End Sub
 End Class

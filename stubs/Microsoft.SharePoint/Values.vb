@@ -19,6 +19,10 @@ End Class
 
 Public Class SPFieldLookupValueCollection
     Inherits List(Of SPFieldLookupValue)
+    ''' <summary>"1;#Milano;#2;#Roma", the form of several values.</summary>
+    Public Overrides Function ToString() As String
+        Return String.Join(";#", Me)
+    End Function
 End Class
 
 Public Class SPFieldUserValue
@@ -38,4 +42,7 @@ End Class
 
 Public Class SPFieldUserValueCollection
     Inherits List(Of SPFieldUserValue)
+    Public Overrides Function ToString() As String
+        Return String.Join(";#", Me)
+    End Function
 End Class
