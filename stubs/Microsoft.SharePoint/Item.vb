@@ -61,7 +61,7 @@ Public Class SPListItem
     End Property
     Public ReadOnly Property Url() As String
         Get
-            Return mList.RootUrl & "/" & If(mRow.Folder = "", "", mRow.Folder & "/") & mRow.Name
+            Return mList.RootUrl & "/" & mRow.Path()
         End Get
     End Property
     Public ReadOnly Property ParentList() As SPList

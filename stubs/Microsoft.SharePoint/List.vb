@@ -36,6 +36,10 @@ Friend Class ItemRow
     Public Name As String
     Public Content() As Byte
     Public Roles As SPRoleAssignmentCollection
+    ''' <summary>The path below the list's root folder: folder and name.</summary>
+    Public Function Path() As String
+        Return If(Folder = "", "", Folder & "/") & Name
+    End Function
 End Class
 
 Public Class SPList
@@ -135,7 +139,7 @@ Public Class SPList
     End Function
     ''' <summary>The row whose folder and file name (or "&lt;ID&gt;_.000") make up path, or Nothing.</summary>
     Friend Function FindRow(ByVal path As String) As ItemRow
-        Return Rows.Find(Function(r) (If(r.Folder = "", "", r.Folder & "/") & r.Name).Equals(path, StringComparison.OrdinalIgnoreCase))
+        Return Rows.Find(Function(r) r.Path().Equals(path, StringComparison.OrdinalIgnoreCase))
     End Function
 
     ''' <summary>Stores a row: a new one (ID 0) gets the next ID, and both get Modified stamped.</summary>
@@ -445,7 +449,7 @@ Public Class SPFile
     End Property
     Public ReadOnly Property Url() As String
         Get
-            Return mList.RootUrl & "/" & If(mRow.Folder = "", "", mRow.Folder & "/") & mRow.Name
+            Return mList.RootUrl & "/" & mRow.Path()
         End Get
     End Property
     Public ReadOnly Property Item() As SPListItem

@@ -70,17 +70,15 @@ End Class
 Public Class SPWeb
     Friend mSite As SiteData
     Private mName As String
-    Private mTitle As String
     Private mServerRelativeUrl As String
     Private mLists As SPListCollection
     Private mRoleDefinitions As New SPRoleDefinitionCollection
     Friend RoleAssignments As New SPRoleAssignmentCollection
     Public AllowUnsafeUpdates As Boolean
 
-    Friend Sub New(ByVal site As SiteData, ByVal parent As SPWeb, ByVal name As String, ByVal title As String)
+    Friend Sub New(ByVal site As SiteData, ByVal parent As SPWeb, ByVal name As String)
         mSite = site
         mName = name
-        mTitle = title
         If parent Is Nothing Then
             mServerRelativeUrl = "/"
         Else
@@ -92,11 +90,6 @@ Public Class SPWeb
     Public ReadOnly Property Name() As String
         Get
             Return mName
-        End Get
-    End Property
-    Public ReadOnly Property Title() As String
-        Get
-            Return mTitle
         End Get
     End Property
     Public ReadOnly Property ServerRelativeUrl() As String

@@ -5,7 +5,7 @@
 '     <Site Url="http://host">
 '       <User ID="1" Name="..." LoginName="..." Email="..." Notes="..." Role="Administrator"/>
 '           Role (an SPRoleType) is the user's role assignment on every web of the site.
-'       <Web Name="" Title="...">      the root web; a nested <Web Name="sub"> is a sub-web
+'       <Web Name="">                  the root web; a nested <Web Name="sub"> is a sub-web
 '         <List Title="..." Type="GenericList|DocumentLibrary" ContentTypes="true|false">
 '           <Field Name="internal" Title="display" Type="Text" MaxLength="255" ColName="nvarchar3"
 '                  ReadOnly="true" Default="..." List="lookup list" ShowField="Title"
@@ -88,7 +88,7 @@ Friend Module Store
     End Function
 
     Private Sub LoadWeb(ByVal site As SiteData, ByVal parent As SPWeb, ByVal xWeb As XElement)
-        Dim web As New SPWeb(site, parent, If(xWeb.@Name, ""), xWeb.@Title)
+        Dim web As New SPWeb(site, parent, If(xWeb.@Name, ""))
         site.Webs.Add(web)
         For Each xList As XElement In xWeb.Elements("List")
             Dim isLibrary As Boolean = xList.@Type = "DocumentLibrary"
