@@ -79,6 +79,26 @@ Public Class FormTests
         End Using
     End Sub
 
+    ' D3, D4: Button4 creates its list on the site; Batch Update, after a Load, inserts the items
+    ' 30001 to 100000 into TestList.
+    <Fact>
+    Public Sub DevFormCreatesAListAndBatchInserts()
+        Using form As New SharepoinDALDev.Form1
+            form.Show()
+            Assert.Empty(Click(form, "Button4"))
+            Dim web As Microsoft.SharePoint.SPWeb = New Microsoft.SharePoint.SPSite(Url).OpenWeb("")
+            Assert.Equal(Microsoft.SharePoint.SPBaseType.GenericList, web.Lists("CiccioéPoll").BaseType)
+            Find(Of TextBox)(form, "TextBox1").Text = "0"
+            Find(Of TextBox)(form, "TextBox2").Text = "0"
+            Assert.Empty(Click(form, "Button2"))
+            Assert.Equal({"Finit...."}, Click(form, "Button5"))
+            Dim query As New Microsoft.SharePoint.SPQuery With {.Query = "<Where><Geq><FieldRef Name='Number'/><Value Type='Number'>30001</Value></Geq></Where>"}
+            Dim inserted As Microsoft.SharePoint.SPListItemCollection = web.Lists("TestList").GetItems(query)
+            Assert.Equal(70000, inserted.Count)
+            Assert.Equal({"30001", "Item 30001", "100000"}, {inserted(0)("Title"), inserted(0)("String"), inserted(69999)("Title")})
+        End Using
+    End Sub
+
     ' D5: SP_Sedi_Lavoro.GetItems gives the items as a C_Sedi_Lavoro, UpdateItem saves a changed
     ' Sede, and I_Sedi_Lavoro reads it back.
     <Fact>
