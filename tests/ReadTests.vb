@@ -113,6 +113,10 @@ Public Class ReadTests
         Assert.Contains("No ListName specified", e.ErrorMessage)
         Assert.Equal(1, e.Init(""))
         Assert.Contains("No ListName specified", e.ErrorMessage)
+        ' A class that never sets ListName gets the same.
+        Dim n As New SharepointDAL.List
+        Assert.Equal(1, n.Init(Url, ""))
+        Assert.Contains("No ListName specified", n.ErrorMessage)
     End Sub
 
     <Fact>
@@ -177,6 +181,18 @@ Public Class ReadTests
         Assert.Equal("Maria Rossi", p.Owner.LookupValue)
         Assert.Equal("Milano,Roma", p.Offices.LookupValue)
         Assert.Equal(12.5, p.BudgetK.Value)
+        ' With groups joined by OR the content type holds for the whole query.
+        Dim q As New Projects
+        Assert.Equal(0, q.Init(Url, ""))
+        Dim a As New SharepointDAL.WhereFields, b As New SharepointDAL.WhereFields
+        a.Add(q.Title, SharepointDAL.ComparisionOperator.Equals, "Website", SharepointDAL.LogicOperator.AND)
+        b.Add(q.Title, SharepointDAL.ComparisionOperator.Equals, "Training", SharepointDAL.LogicOperator.AND)
+        q.CAMLQuery.WhereFieldsGroup.Add(a, SharepointDAL.LogicOperator.OR)
+        q.CAMLQuery.WhereFieldsGroup.Add(b)
+        q.ContentType = "Task"
+        Assert.Equal(0, q.LoadAll())
+        Assert.Equal(1, q.ItemsCount)
+        Assert.Equal("Training", q.Title.Value)
     End Sub
 
     <Fact>
@@ -316,6 +332,9 @@ Public Class ReadTests
         Assert.NotEqual(0, t.LoadAll("<Where><Eq><FieldRef Name='NoSuchField'/><Value Type='Text'>x</Value></Eq></Where>"))
         Assert.Equal(2, t.ErrorCode)
         Assert.StartsWith("List.LoadAll.", t.ErrorMessage)
+        Assert.IsType(Of Microsoft.SharePoint.SPException)(t.Exception)
+        ' A Where holds one condition: two side by side are refused.
+        Assert.NotEqual(0, t.LoadAll("<Where>" & Cond("Eq", "Title", "Text", "Alpha") & Cond("Eq", "Title", "Text", "Bravo") & "</Where>"))
         Assert.IsType(Of Microsoft.SharePoint.SPException)(t.Exception)
         ' Dispose releases the DataTable the list built.
         Dim disposed As Boolean = False

@@ -32,6 +32,10 @@ Public Class WriteTests
         Public Title As New SharepointDAL.Field("Title", "Title", SharepointDAL.SPFieldType.Text)
         Public Active As New SharepointDAL.Field("Active", "Active", SharepointDAL.SPFieldType.Boolean)
         Public Budget As New SharepointDAL.Field("Budget", "Budget", SharepointDAL.SPFieldType.Number)
+        Public ID As New SharepointDAL.Field("ID", "ID", SharepointDAL.SPFieldType.Counter)
+        Public Owner As New SharepointDAL.Field("Owner", "Owner", SharepointDAL.SPFieldType.User)
+        Public Site As New SharepointDAL.Field("Site", "Site", SharepointDAL.SPFieldType.Lookup)
+        Public Offices As New SharepointDAL.Field("Offices", "Offices", SharepointDAL.SPFieldType.Lookup)
         Public Sub New()
             ListName = "Projects"
         End Sub
@@ -85,6 +89,14 @@ Public Class WriteTests
         Return result.ToArray()
     End Function
 
+    ''' <summary>A new Projects loaded with the items whose Title begins with tag.</summary>
+    Private Shared Function MyProjects(ByVal Tag As String) As Projects
+        Dim p As New Projects
+        Assert.Equal(0, p.Init(SiteUrl, ""))
+        Assert.Equal(0, p.Query(TitleCAML("BeginsWith", Tag)))
+        Return p
+    End Function
+
     Private Shared Function Docs(ByVal Title As String) As SharedDocuments
         Dim d As New SharedDocuments
         Assert.Equal(0, d.Init(SiteUrl, ""))
@@ -126,6 +138,27 @@ Public Class WriteTests
         End Try
     End Sub
 
+    ' L4: AddNew after a load starts blank, so only the values set are saved; after Update the
+    ' fields hold the new item, its ID included.
+    <Fact>
+    Public Sub AddNewAfterALoad_SavesOnlyItsOwnValues_AndUpdateReadsTheNewItemBack()
+        Dim tag As String = NewTag()
+        Try
+            Dim t As TestList = Seed(tag, 5)
+            t.AddNew()
+            t.Title.Value = tag & " bare"
+            Assert.Equal(0, t.Update())
+            Assert.Equal(tag & " bare", t.Title.Value)
+
+            Dim r As TestList = Mine(tag)
+            Assert.Equal({tag & " 5=5", tag & " bare="}, Items(r))
+            Assert.Null(r._String.Value)
+            Assert.Equal(r.ID.Value, t.ID.Value)
+        Finally
+            Mine(tag).DeleteAll()
+        End Try
+    End Sub
+
     ' L4: AddNew(folder) creates the folder chain and saves the item there; a later AddNew() is at the root.
     <Fact>
     Public Sub AddNewWithFolder_SavesTheItemInThatFolder()
@@ -152,8 +185,8 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: Undo reloads the current item's values; in add state it leaves the add state and writes
-    ' nothing, and the saved items stay.
+    ' L4: Undo reloads the current item's values; in add state it also leaves the add state, so a
+    ' following Update writes nothing new, and the saved items stay.
     <Fact>
     Public Sub Undo_RestoresTheCurrentItem_AndInAddStateDropsTheAdd()
         Dim tag As String = NewTag()
@@ -165,8 +198,11 @@ Public Class WriteTests
 
             t.AddNew()
             t.Title.Value = tag & " undone"
+            t.Number.Value = 99
             t.Undo()
             Assert.False(t.AddNewState)
+            Assert.Equal(tag & " 1", t.Title.Value)
+            Assert.Equal(0, t.Update())
             Assert.Equal({tag & " 1=1"}, Items(Mine(tag)))
         Finally
             Mine(tag).DeleteAll()
@@ -231,6 +267,88 @@ Public Class WriteTests
         End Try
     End Sub
 
+    ' L4: a modified row saves its user column; once an added row is saved the add state ends, so
+    ' Delete removes the current item, the one just added.
+    <Fact>
+    Public Sub UpdateFromDataTable_SavesAUserColumn_AndEndsTheAddState()
+        Dim tag As String = NewTag()
+        Try
+            Dim p As Projects = MyProjects(tag)
+            p.AddNew()
+            p.Title.Value = tag & " a"
+            p.Owner.Value = 7
+            Assert.Equal(0, p.Update())
+            Dim d As Projects = MyProjects(tag)
+            Dim w As New SharepointDAL.WhereFields
+            w.Add(d.Title, SharepointDAL.ComparisionOperator.BeginsWith, tag, SharepointDAL.LogicOperator.AND)
+            d.CAMLQuery.WhereFieldsGroup.Add(w)
+            Dim dt As DataTable = d.GetDataTable()
+            dt.Rows(0)("Owner") = 9
+            Dim added As DataRow = dt.NewRow()
+            added("Title") = tag & " b"
+            dt.Rows.Add(added)
+            Assert.Equal(0, d.UpdateFromDataTable())
+            Assert.False(d.AddNewState)
+            Assert.Equal(0, d.Delete())
+
+            Dim r As Projects = MyProjects(tag)
+            Assert.Equal(1, r.ItemsCount)
+            Assert.Equal(tag & " a", r.Title.Value)
+            Assert.Equal(9, r.Owner.Value)
+            Assert.Equal("Luca Bianchi", r.Owner.LookupValue)
+        Finally
+            MyProjects(tag).DeleteAll()
+        End Try
+    End Sub
+
+    ' L2: moving from an item with a lookup and a multi-value lookup to one with neither gives empty
+    ' lookup texts.
+    <Fact>
+    Public Sub MoveNext_ToAnItemWithoutLookups_GivesEmptyLookupTexts()
+        Dim tag As String = NewTag()
+        Try
+            Dim p As Projects = MyProjects(tag)
+            p.AddNew()
+            p.Title.Value = tag
+            Assert.Equal(0, p.Update())
+            Dim r As New Projects
+            Assert.Equal(0, r.Init(SiteUrl, ""))
+            Assert.Equal(0, r.Query("<Where><Or>" & TitleCAML("Eq", "Website").Replace("<Where>", "").Replace("</Where>", "") &
+                                    TitleCAML("Eq", tag).Replace("<Where>", "").Replace("</Where>", "") & "</Or></Where>"))
+            Assert.Equal("Milano", r.Site.LookupValue)
+            Assert.Equal("Milano,Roma", r.Offices.LookupValue)
+            r.MoveNext()
+            Assert.Equal(tag, r.Title.Value)
+            Assert.Equal("", r.Site.LookupValue)
+            Assert.Equal("", r.Offices.LookupValue)
+            Assert.Empty(r.Offices.LookupValues)
+        Finally
+            MyProjects(tag).DeleteAll()
+        End Try
+    End Sub
+
+    ' L11: a CAMLQuery value holding "&" and "<" finds the item stored with that text.
+    <Fact>
+    Public Sub CAMLQuery_WithAValueToEscape_FindsItsItem()
+        Dim tag As String = NewTag()
+        Try
+            Dim t As TestList = Mine(tag)
+            Dim stored As Microsoft.SharePoint.SPListItem = t._SPList.Items.Add()
+            stored("Title") = tag & " Smith & Sons <b>"
+            stored.Update()
+            Dim q As New TestList
+            Assert.Equal(0, q.Init(SiteUrl, ""))
+            Dim w As New SharepointDAL.WhereFields
+            w.Add(q.Title, SharepointDAL.ComparisionOperator.Equals, tag & " Smith & Sons <b>", SharepointDAL.LogicOperator.AND)
+            q.CAMLQuery.WhereFieldsGroup.Add(w)
+            Assert.Equal(0, q.LoadAll())
+            Assert.Equal(1, q.ItemsCount)
+            Assert.Equal(tag & " Smith & Sons <b>", q.Title.Value)
+        Finally
+            Mine(tag).DeleteAll()
+        End Try
+    End Sub
+
     ' L4: a value the column cannot take makes Update return the error, leave the add state and save nothing.
     <Fact>
     Public Sub Update_WithAValueTheColumnCannotTake_ReportsTheErrorAndSavesNothing()
@@ -249,7 +367,8 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L5 + L6: upload, read back, rename, replace the content, copy to another folder, move to a folder, Update(True).
+    ' L5 + L6: upload (OverWrite off and on), read back, rename in its folder, replace the content,
+    ' copy to another folder, move to a folder, Update(True) with and without content.
     <Fact>
     Public Sub Document_UploadRenameUpdateCopyAndMove_AreReadBackByNewQueries()
         Dim tag As String = NewTag()
@@ -257,8 +376,16 @@ Public Class WriteTests
         Try
             Dim d As New SharedDocuments
             Assert.Equal(0, d.Init(SiteUrl, ""))
-            d.AddNew(Utf8("first"), tag & "/note.txt")
+            d.AddNew(Utf8("draft"), tag & "/note.txt")
             d.Title.Value = title
+            Assert.Equal(0, d.Update())
+            ' Without OverWrite an upload to the same URL is an error and the content stays; with
+            ' it the content is replaced.
+            d.AddNew(Utf8("other"), tag & "/note.txt")
+            Assert.NotEqual(0, d.Update())
+            Assert.Contains("already exists", d.ErrorMessage)
+            Assert.Equal("draft", Utf8(Docs(title).DocLibBinary))
+            d.AddNew(Utf8("first"), tag & "/note.txt", True)
             Assert.Equal(0, d.Update())
 
             Dim r As SharedDocuments = Docs(title)
@@ -272,7 +399,7 @@ Public Class WriteTests
             Assert.Equal(0, r.UpdateDocument(Utf8("second")))
 
             r = Docs(title)
-            Assert.Equal(tag & "-renamed.txt", r.DocLibFileName)
+            Assert.Equal("Shared Documents/" & tag & "/" & tag & "-renamed.txt", r._SPListItem.Url)
             Assert.Equal("second", Utf8(r.DocLibBinary))
             Assert.Equal(0, r.CopyTo(tag & "/copies", CreateFolders:=True))
             Assert.True(r.MoveToFolder(tag & "/moved", True), r.ErrorMessage)
@@ -291,6 +418,11 @@ Public Class WriteTests
             r.DocLibBinary = Utf8("third")
             Assert.Equal(0, r.Update(True))
             Assert.Equal("third", Utf8(Docs(title).DocLibBinary))
+            ' Update(True) with no content returns the error UpdateDocument reported.
+            r.DocLibBinary = Nothing
+            Dim result As Integer = r.Update(True)
+            Assert.NotEqual(0, result)
+            Assert.Equal(r.ErrorCode, result)
         Finally
             Docs(title).DeleteAll()
         End Try

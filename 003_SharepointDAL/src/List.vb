@@ -13,7 +13,7 @@ Imports System.Web
 Public Class List
     Inherits BaseClass
 
-    Public ListName As String 'Nome della Sharepoint List
+    Public ListName As String = "" 'Nome della Sharepoint List
 
     Public SPSite As String 'SPSite name
     Public SPWeb As String 'SPWeb name
@@ -250,6 +250,7 @@ Public Class List
     Public Function AddNew() As Integer
         ResetError()
         mAddNewState = True
+        BlankFields()
         mDocLibSourceFileName = ""
         mDocLibDestFileName = ""
         mDocLibBinary = Nothing
@@ -262,6 +263,7 @@ Public Class List
     Public Function AddNew(ByVal DestinationFolder As String) As Integer
         ResetError()
         mAddNewState = True
+        BlankFields()
         DocLibSourceFileName = ""
         DocLibDestFileName = DestinationFolder
         DocLibBinary = Nothing
@@ -271,6 +273,7 @@ Public Class List
     Public Function AddNew(ByVal SourceFileName As String, ByVal DestFileName As String, Optional ByVal OverWrite As Boolean = False) As Integer
         ResetError()
         mAddNewState = True
+        BlankFields()
         DocLibSourceFileName = SourceFileName
         DocLibDestFileName = DestFileName
         DocLibBinary = Nothing
@@ -355,9 +358,8 @@ Public Class List
 
             Select Case BaseType
                 Case SPBaseType.DocumentLibrary
-                    ' The new URL is at the library root, so a document in a subfolder is moved to
-                    ' the root as well as renamed.
-                    postUrl = _SPListItem.ParentList.ParentWeb.Url & "/" & _SPList.RootFolder.Url & "/" & FileName
+                    ' The new URL is in the document's own folder, so only its name changes.
+                    postUrl = _SPListItem.ParentList.ParentWeb.Url & "/" & Mid(_SPListItem.File.Url, 1, InStrRev(_SPListItem.File.Url, "/")) & FileName
                 Case Else
             End Select
 
@@ -428,6 +430,7 @@ Public Class List
     Public Sub AddNew(ByVal BinaryFile() As Byte, ByVal DestFileName As String, Optional ByVal OverWrite As Boolean = False)
         ResetError()
         mAddNewState = True
+        BlankFields()
         mDocLibSourceFileName = ""
         ' This overload stores DestFileName as given, without the cleanup the DocLibDestFileName
         ' setter applies.
@@ -592,9 +595,10 @@ Public Class List
                                 _CreateFolder(_SPList, Mid(mDocLibDestFileName, 1, InStrRev(mDocLibDestFileName, "/") - 1))
                             End If
                         End If
-                        ' The third argument True overwrites a file already at that URL. The URL
-                        ' is relative to the web and lies below the library's root folder.
-                        _SPListItem = _SPList.ParentWeb.Files.Add(_SPList.RootFolder.Url & "/" & mDocLibDestFileName, mDocLibBinary, True).Item
+                        ' The OverWrite flag given to AddNew decides whether a file already at that
+                        ' URL is replaced. The URL is relative to the web and lies below the
+                        ' library's root folder.
+                        _SPListItem = _SPList.ParentWeb.Files.Add(_SPList.RootFolder.Url & "/" & mDocLibDestFileName, mDocLibBinary, mOverWriteExistingDocument).Item
                         mDocLibBinary = Nothing
                     Catch ex As Exception
                         ' The add state is cleared on failure, so a second Update call does not
@@ -746,6 +750,12 @@ Public Class List
 
 
             _SPListItem.Update()
+            ' A new list item is the last of the collection: it becomes the current item, and the
+            ' fields read it back, its new ID included.
+            If mAddNewState And BaseType <> SPBaseType.DocumentLibrary Then
+                mCurrentItem = _SPListItemCollection.Count
+                GetCurrentItem()
+            End If
 
             ' Only an existing document gets its content rewritten, because a new one was uploaded
             ' with its content above. UpdateDocument returns 0 on success, and any other result
@@ -753,7 +763,7 @@ Public Class List
             If UpdateDocument And BaseType = SPBaseType.DocumentLibrary And Not mAddNewState Then
                 If Me.UpdateDocument(mDocLibBinary) Then
                     mAddNewState = False
-                    Return Err.Number
+                    Return ErrorCode
                 End If
             End If
             mAddNewState = False
@@ -829,14 +839,11 @@ Public Class List
 
     End Function
     Public Sub Undo()
-        If Not mAddNewState Then
-            If mCurrentItem <> 0 Then
-                GetCurrentItem()
-            End If
-        Else
-            ' In add state no item exists yet (Update creates it), so only the add state is left.
-            ' Otherwise the current item is reloaded, discarding changes made to the field values.
-            mAddNewState = False
+        ' In add state no item exists yet (Update creates it), so the add state is left. Then the
+        ' current item is reloaded, discarding changes made to the field values.
+        mAddNewState = False
+        If mCurrentItem <> 0 Then
+            GetCurrentItem()
         End If
     End Sub
 
@@ -1027,6 +1034,7 @@ Public Class List
 
                                 Next
                                 _SPListItem.Update()
+                                mAddNewState = False
                         End Select
 
                     Case DataRowState.Deleted
@@ -1056,10 +1064,6 @@ Public Class List
                                                     _SPListItem.Item(el.ID) = CInt(Val(fieldValue))
                                                 End If
 
-                                            ' User fields are not written for modified rows. Added
-                                            ' rows write them through Case Else as the raw column
-                                            ' value.
-                                            Case SPFieldType.User
                                             Case Else
                                                 _SPListItem.Item(el.ID) = fieldValue
                                                 Exit Select
@@ -1922,8 +1926,10 @@ Public Class List
             If mContentTypeField IsNot Nothing Then
                 oWhereFields = New WhereFields
                 oWhereFields.Add(mContentTypeField, ComparisionOperator.Equals, mContentType, LogicOperator.AND)
-                If mCAMLQuery.WhereFieldsGroup.Count > 0 Then mCAMLQuery.WhereFieldsGroup.Items(mCAMLQuery.WhereFieldsGroup.Count - 1).LogicOperator = LogicOperator.AND
-                mCAMLQuery.WhereFieldsGroup.Add(oWhereFields, LogicOperator.AND) 'global logic is AND. Fields inside group are IN/OR
+                oWhereFields.LogicOperator = LogicOperator.AND 'global logic is AND. Fields inside group are IN/OR
+                ' Put first, the group holds for the whole query, since each later group nests
+                ' inside the one before.
+                CType(mCAMLQuery.WhereFieldsGroup, IList).Insert(0, oWhereFields)
             End If
         End If
 
@@ -1933,7 +1939,7 @@ Public Class List
             _SPQuery.Query = CAMLQueryString
         End If
         ' The content type group serves this query only, so the next one does not add it twice.
-        If oWhereFields IsNot Nothing Then mCAMLQuery.WhereFieldsGroup.RemoveAt(mCAMLQuery.WhereFieldsGroup.Count - 1)
+        If oWhereFields IsNot Nothing Then mCAMLQuery.WhereFieldsGroup.RemoveAt(0)
 
         If _SPQuery.Query = "" Then
             ' The fallback matches every item, since every item has an ID.
@@ -2099,6 +2105,11 @@ Public Class List
             ' lookup, user and text fields.
             MyField.CompleteValue = objvalue
             MyField.Value = objvalue
+            If objvalue Is Nothing Then
+                ' An empty lookup or user gives an empty lookup text.
+                MyField.mLookupValue = ""
+                MyField.LookupValues.Clear()
+            End If
 
             iColonPos = 0
             msTemp = ""

@@ -439,7 +439,7 @@ Public Class CAMLQuery
                         ' SPFieldType name, such as "Text".
                         Case SharepointDAL.ComparisionOperator.IsNotNull, SharepointDAL.ComparisionOperator.IsNull
                         Case Else
-                            sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & oValue.ToString & "</Value>"
+                            sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & System.Security.SecurityElement.Escape(oValue.ToString) & "</Value>"
                     End Select
                     sFilters &= Me.cComparisionOperators(CInt(.ComparisionOperator))
                 ElseIf (iFilter Mod 2) = 0 And Not bEqualFilterAdded Then
@@ -447,7 +447,7 @@ Public Class CAMLQuery
                     Select Case CType(.ComparisionOperator, ComparisionOperator)
                         Case SharepointDAL.ComparisionOperator.IsNotNull, SharepointDAL.ComparisionOperator.IsNull
                         Case Else
-                            sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & oValue.ToString & "</Value>"
+                            sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & System.Security.SecurityElement.Escape(oValue.ToString) & "</Value>"
                     End Select
                     sFilters &= Me.cComparisionOperators(CInt(.ComparisionOperator))
                     bEqualFilterAdded = True
@@ -460,7 +460,7 @@ Public Class CAMLQuery
                     Select Case CType(.ComparisionOperator, ComparisionOperator)
                         Case SharepointDAL.ComparisionOperator.IsNotNull, SharepointDAL.ComparisionOperator.IsNull
                         Case Else
-                            sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & oValue.ToString & "</Value>"
+                            sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & System.Security.SecurityElement.Escape(oValue.ToString) & "</Value>"
                     End Select
                     sFilters &= Me.cComparisionOperators(CInt(.ComparisionOperator))
                 End If

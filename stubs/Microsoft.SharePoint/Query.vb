@@ -25,6 +25,7 @@ Friend Module Caml
         Dim rows As IEnumerable(Of ItemRow) = list.Rows.Where(Function(r) recursive OrElse r.Folder = "")
         Dim where As XElement = root.Element("Where")
         If where IsNot Nothing AndAlso where.HasElements Then
+            CheckCount(where, 1)
             Dim condition As XElement = where.Elements().First()
             rows = rows.Where(Function(r) Test(list, condition, r)).ToList()
         End If
@@ -49,6 +50,14 @@ Friend Module Caml
         If start + page.Count < all.Count Then nextPage = New SPListItemCollectionPosition(start + page.Count)
         Return New SPListItemCollection(list, page, nextPage)
     End Function
+
+    ''' <summary>Throws unless element holds count elements and every And or Or below it exactly two.</summary>
+    Private Sub CheckCount(ByVal element As XElement, ByVal count As Integer)
+        If element.Elements().Count() <> count Then Throw New SPException("The CAML element " & element.Name.LocalName & " must hold " & count & " element(s): " & element.ToString())
+        For Each child As XElement In element.Elements().Where(Function(c) c.Name.LocalName = "And" OrElse c.Name.LocalName = "Or")
+            CheckCount(child, 2)
+        Next
+    End Sub
 
     Private Function Stored(ByVal row As ItemRow, ByVal field As SPField) As Object
         Dim value As Object = Nothing
