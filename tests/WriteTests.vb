@@ -54,7 +54,10 @@ Public Class WriteTests
     End Function
 
     Private Shared Function TitleCAML(ByVal Op As String, ByVal Title As String) As String
-        Return "<Where><" & Op & "><FieldRef Name='Title'/><Value Type='Text'>" & Title & "</Value></" & Op & "></Where>"
+        Return "<Where>" & TitleCondition(Op, Title) & "</Where>"
+    End Function
+    Private Shared Function TitleCondition(ByVal Op As String, ByVal Title As String) As String
+        Return "<" & Op & "><FieldRef Name='Title'/><Value Type='Text'>" & Title & "</Value></" & Op & ">"
     End Function
 
     ''' <summary>A new TestList loaded with the items whose Title begins with tag.</summary>
@@ -313,8 +316,7 @@ Public Class WriteTests
             Assert.Equal(0, p.Update())
             Dim r As New Projects
             Assert.Equal(0, r.Init(SiteUrl, ""))
-            Assert.Equal(0, r.Query("<Where><Or>" & TitleCAML("Eq", "Website").Replace("<Where>", "").Replace("</Where>", "") &
-                                    TitleCAML("Eq", tag).Replace("<Where>", "").Replace("</Where>", "") & "</Or></Where>"))
+            Assert.Equal(0, r.Query("<Where><Or>" & TitleCondition("Eq", "Website") & TitleCondition("Eq", tag) & "</Or></Where>"))
             Assert.Equal("Milano", r.Site.LookupValue)
             Assert.Equal("Milano,Roma", r.Offices.LookupValue)
             r.MoveNext()
