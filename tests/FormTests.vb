@@ -158,6 +158,12 @@ Public Class FormTests
             Assert.Equal(modes(o), list.InterfaceMode)
             Assert.Equal(0, list.Init(Url, ""))
             Assert.Equal(names.Length, list.FieldsCollection.Count)
+            If modes(o) = SharepointDAL.InterfaceModeEnum.Property Then
+                ' A property stores the Field it is set to.
+                Dim field As New SharepointDAL.Field
+                CallByName(list, "Title", CallType.Set, field)
+                Assert.Same(field, CallByName(list, "Title", CallType.Get))
+            End If
         Next
     End Sub
 

@@ -143,6 +143,11 @@ Public Class ReadTests
         Assert.Equal("Charlie", t.Title.Value)
         t.MoveFirst()
         Assert.Equal("Echo", t.Title.Value)
+        ' A query set through CAMLQueryString serves LoadAll and GetDataTable.
+        t.CAMLQueryString = ByTitle("Charlie")
+        Assert.Equal(0, t.LoadAll())
+        Assert.Equal(1, t.ItemsCount)
+        Assert.Equal("Charlie", Titles(t.GetDataTable()))
     End Sub
 
     <Fact>
@@ -282,7 +287,7 @@ Public Class ReadTests
         g0.Add(num, SharepointDAL.ComparisionOperator.LessThanOrEqualTo, 700, SharepointDAL.LogicOperator.AND)
         g1.Add(title, SharepointDAL.ComparisionOperator.Equals, "Bravo", SharepointDAL.LogicOperator.OR)
         g1.Add(title, SharepointDAL.ComparisionOperator.Equals, "Delta", SharepointDAL.LogicOperator.OR)
-        q.WhereFieldsGroup.Add(g0, SharepointDAL.LogicOperator.AND)
+        Assert.True(q.WhereFieldsGroup.Add(g0, SharepointDAL.LogicOperator.AND))
         q.WhereFieldsGroup.Add(g1, SharepointDAL.LogicOperator.OR)
         q.OrderByFields.Add(title)
         q.OrderByFields.Add(num, False)
@@ -298,18 +303,28 @@ Public Class ReadTests
         q2.WhereFieldsGroup.Add(g2)
         Assert.Equal("<Where>" & vbCrLf & "<Or>" & Cond("Geq", "Number", "Number", "100") & "<Or>" & Cond("Eq", "Title", "Text", "Alpha") &
                      Cond("Eq", "Title", "Text", "Bravo") & "</Or></Or></Where>" & vbCrLf, q2.BuildCAMLQueryString())
-        ' xWhereFieldsGroup: the shape of its own example, (a AND b) OR c.
+        ' A condition bound to a control takes the control's value.
+        Dim q3 As New SharepointDAL.CAMLQuery, g5 As New SharepointDAL.WhereFields
+        g5.AddBoundControl(num, SharepointDAL.ComparisionOperator.GreaterThanOrEqualTo, New TextBox With {.Text = "100"}, "Text", SharepointDAL.LogicOperator.AND)
+        q3.WhereFieldsGroup.Add(g5)
+        Assert.Equal("<Where>" & vbCrLf & Cond("Geq", "Number", "Number", "100") & "</Where>" & vbCrLf, q3.BuildCAMLQueryString())
+        ' xWhereFieldsGroup: the shape of its own example, (a AND b) OR (c OR d), and a second
+        ' group joined to it by the group's own OR.
         Dim x As New SharepointDAL.xWhereFieldsGroup
-        Dim g3 As New SharepointDAL.WhereFields
+        Dim g3 As New SharepointDAL.WhereFields, g4 As New SharepointDAL.WhereFields
         g3.Add(num, SharepointDAL.ComparisionOperator.GreaterThanOrEqualTo, 100, SharepointDAL.LogicOperator.AND)
         g3.Add(num, SharepointDAL.ComparisionOperator.LessThanOrEqualTo, 700, SharepointDAL.LogicOperator.AND)
         g3.Add(title, SharepointDAL.ComparisionOperator.Equals, "Alpha", SharepointDAL.LogicOperator.OR)
+        g3.Add(title, SharepointDAL.ComparisionOperator.Equals, "Bravo", SharepointDAL.LogicOperator.OR)
+        g4.Add(title, SharepointDAL.ComparisionOperator.Equals, "Echo", SharepointDAL.LogicOperator.AND)
         x.AddWhereFields(g3)
+        x.AddWhereFields(g4, SharepointDAL.LogicOperator.OR)
         x.OrderByFields.Add(title)
         x.OrderByFields.Add(num, False)
         Dim caml As String = ""
         Assert.True(x.BuildCAMLQuery(caml))
-        Assert.Equal("<Where><Or><And> " & range & "</And>" & Cond("Eq", "Title", "Text", "Alpha") & "</Or></Where>" & orderBy, caml)
+        Assert.Equal("<Where><Or><Or><And> " & range & "</And><Or>" & Cond("Eq", "Title", "Text", "Alpha") & Cond("Eq", "Title", "Text", "Bravo") &
+                     "</Or></Or>" & Cond("Eq", "Title", "Text", "Echo") & "</Or></Where>" & orderBy, caml)
         ' Fields: by index and by internal name (not by display title).
         Dim p As New Projects
         Assert.Equal(0, p.Init(Url, ""))

@@ -122,6 +122,8 @@ Public Class Form1
 
 
         TextBox1.Text = vT
+        oWeb.Dispose()
+        oSite.Dispose()
 
     End Sub
 

@@ -4,7 +4,7 @@ Public Class Form1
     Public Class TESTLIST
         Inherits List 'tutte le liste devono essere ereditate da sharepointDAL.List!!!
         Public Title As New SharepointDAL.Field("Title", "Title", SharepointDAL.SPFieldType.Text)
-        Public _String As New SharepointDAL.Field("String", "String", SharepointDAL.SPFieldType.Number)
+        Public _String As New SharepointDAL.Field("String", "String", SharepointDAL.SPFieldType.Text)
         Public Number As New SharepointDAL.Field("Number", "Number", SharepointDAL.SPFieldType.Number)
         Public DateTime As New SharepointDAL.Field("DateTime", "DateTime", SharepointDAL.SPFieldType.DateTime)
         Public ID As New SharepointDAL.Field("ID", "ID", SharepointDAL.SPFieldType.Counter, True) 'ID è sempre e solo di sola lettura
@@ -192,6 +192,12 @@ Public Class Form1
         SPSite = New Microsoft.SharePoint.SPSite("http://sharepoint.example")
         SPweb = SPSite.OpenWeb("")
 
+    End Sub
+
+    Private Sub Form1_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+        ' The site and web opened in Form1_Load are released with the form.
+        SPweb.Dispose()
+        SPSite.Dispose()
     End Sub
 
     Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click

@@ -144,8 +144,8 @@ Public Class Field : Inherits BaseClass
         Next
         Dim iLen As Integer
         iLen = Len(mLookupValue)
-        ' Drops the trailing comma. A lone empty value has length 1, so "," is kept.
-        If iLen > 1 Then
+        ' Drops the trailing comma, so a lone empty value gives "".
+        If iLen > 0 Then
             mLookupValue = Mid(mLookupValue, 1, iLen - 1)
         End If
     End Sub

@@ -51,6 +51,7 @@ Public Class List
     Private mCAMLQuery As New CAMLQuery  '   ' Used to built query withour CAMLQueryString but by CAMLQuery Class
     Private mContentTypeField As New Field '         ' Field ContentType
     Private mOverrideCAMLQuery As Boolean = False '   ' If Tru than override the CAMLQuery
+    Private mCAMLQueryString As String = Nothing '    ' Query set through CAMLQueryString, used by every load
 
     Public ReadOnly Property CurrentPage As Integer
         Get
@@ -211,6 +212,7 @@ Public Class List
         End Get
         Set(ByVal value As String)
             _SPQuery.Query = value
+            mCAMLQueryString = value
         End Set
     End Property
     Private mPaged As Boolean = False
@@ -1487,7 +1489,7 @@ Public Class List
                                             LookupId &= lookupvalueObj.LookupId.ToString & ","
                                         Next
                                         ' The trailing comma is removed: IDs 5 and 6 give "5,6".
-                                        If Len(LookupValue) > 1 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
+                                        If Len(LookupValue) > 0 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
                                         If Len(LookupId) > 1 Then LookupId = Mid(LookupId, 1, Len(LookupId) - 1)
                                     Case Else
                                 End Select
@@ -1552,7 +1554,7 @@ Public Class List
                                                 LoginName &= uservalueObj.User.LoginName & ","
                                             End If
                                         Next
-                                        If Len(LookupValue) > 1 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
+                                        If Len(LookupValue) > 0 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
                                         If Len(LookupId) > 1 Then LookupId = Mid(LookupId, 1, Len(LookupId) - 1)
                                         If Len(LoginName) > 1 Then LoginName = Mid(LoginName, 1, Len(LoginName) - 1)
 
@@ -1751,6 +1753,9 @@ Public Class List
                 _SPSite = New SPSite(ListUrl)
                 _SPWeb = _SPSite.OpenWeb()
             End If
+            ' Only a site and web opened here are this instance's to dispose.
+            mPrivateSPWeb = PrivateContext
+            mPrivateSPSite = PrivateContext
             _SPList = _SPWeb.GetList(ListUrl)
             BaseType = _SPList.BaseType
             ' Allows writes through this web during GET requests.
@@ -1760,8 +1765,6 @@ Public Class List
             ' each field from the list.
             GetFields(Me)
             GetSPFields()
-            mPrivateSPWeb = True
-            mPrivateSPSite = True
 
         Catch ex As Exception
             SetError(Nothing, 1, "List.InitByUrl", "ListUrl = " & ListUrl)
@@ -1814,12 +1817,12 @@ Public Class List
             Me.SPSite = SPSite
             Me.SPWeb = SPWeb
             _SPSite = New Microsoft.SharePoint.SPSite(SPSite)
+            mPrivateSPSite = True
             _SPRootWeb = _SPSite.RootWeb
             _SPWeb = _SPSite.OpenWeb(SPWeb)
+            mPrivateSPWeb = True
             _SPList = _SPWeb.Lists(ListName)
             BaseType = _SPList.BaseType
-            mPrivateSPWeb = True
-            mPrivateSPSite = True
             _SPWeb.AllowUnsafeUpdates = True
 
             GetFields(Me)
@@ -1914,7 +1917,7 @@ Public Class List
         Dim csCAML As String = "<Where><IsNotNull><FieldRef Name='ID' /></IsNotNull></Where>"
 
         ' Any loaded collection and previous query are discarded, so paging starts again from the
-        ' first page.
+        ' first page. A query set through CAMLQueryString is kept in mCAMLQueryString.
         _SPListItemCollection = Nothing
         _SPQuery = Nothing
         _SPQuery = New SPQuery
@@ -1933,10 +1936,10 @@ Public Class List
             End If
         End If
 
-        If CAMLQueryString = Nothing Then
+        If mCAMLQueryString = Nothing Then
             _SPQuery.Query = mCAMLQuery.BuildCAMLQueryString()
         Else
-            _SPQuery.Query = CAMLQueryString
+            _SPQuery.Query = mCAMLQueryString
         End If
         ' The content type group serves this query only, so the next one does not add it twice.
         If oWhereFields IsNot Nothing Then mCAMLQuery.WhereFieldsGroup.RemoveAt(0)
@@ -2180,7 +2183,7 @@ Public Class List
                                     For Each lookupvalueObj In lookupvalueCollObj
                                         LookupValue &= lookupvalueObj.LookupValue.ToString & ","
                                     Next
-                                    If Len(LookupValue) > 1 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
+                                    If Len(LookupValue) > 0 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
                                 Case Else
                             End Select
                             MyField.mLookupValue = LookupValue
@@ -2216,7 +2219,7 @@ Public Class List
                                     For Each uservalueObj In uservalueCollObj
                                         LookupValue &= uservalueObj.LookupValue.ToString & ","
                                     Next
-                                    If Len(LookupValue) > 1 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
+                                    If Len(LookupValue) > 0 Then LookupValue = Mid(LookupValue, 1, Len(LookupValue) - 1)
                                 Case Else
                             End Select
                             MyField.mLookupValue = LookupValue

@@ -85,7 +85,8 @@ Public Class WhereFieldsGroup : Inherits CollectionBase
     ''' </summary>
     Public Function Add(ByVal Fields As WhereFields, ByVal LogicOperator As LogicOperator) As Boolean
         Fields.LogicOperator = LogicOperator
-        Return MyBase.List.Add(Fields)
+        MyBase.List.Add(Fields)
+        Return True
     End Function
     Public Function Items(ByVal Index As Integer) As WhereFields
         Return CType(MyBase.List.Item(Index), WhereFields)
@@ -115,6 +116,8 @@ Public Class WhereField
     Private mComparisionOperator As ComparisionOperator
     Public Property Value() As Object
         Get
+            ' A condition added by AddBoundControl reads its value from the control.
+            If mUseBoundControl Then Return CallByName(mBoundControl, mPropertyName, CallType.Get)
             Return mValue
         End Get
         Set(ByVal Value As Object)
@@ -150,7 +153,7 @@ Public Class WhereField
     End Property
     Private mPropertyName As String = ""
     ''' <summary>
-    ''' Set only by AddBoundControl, which leaves Value unset.
+    ''' Set only by AddBoundControl, which leaves Value to the control's property.
     ''' </summary>
     Friend mUseBoundControl As Boolean = False
 End Class

@@ -104,6 +104,9 @@ Public Class xWhereFieldsGroup
         For Each X In Me
 
             GroupCount = 0
+            ' Each group's criteria are built apart, then joined to the groups before it.
+            Dim groupsStmt As String = whereStmt
+            whereStmt = ""
 
             SortCriteria = "LogicOperator"
             ' Sorting by LogicOperator puts fields that share an operator next to each other, so
@@ -141,8 +144,9 @@ Public Class xWhereFieldsGroup
                     End If
 
                     TempFields.Clear()
-                    ' The field that broke the run starts the next run.
+                    ' The field that broke the run starts the next run, with its operator.
                     TempFields.Add(whereField)
+                    prevLogicOperator = current.LogicOperator
 
                 End If
 
@@ -172,6 +176,13 @@ Public Class xWhereFieldsGroup
 
 
             Next
+
+            ' The group's own LogicOperator joins it to the groups before it; the top group has None.
+            If Not groupsStmt = "" And Not whereStmt = "" Then
+                whereStmt = sLogicsOperators(X.LogicOperator) + groupsStmt + whereStmt + cLogicsOperators(X.LogicOperator)
+            Else
+                whereStmt = groupsStmt + whereStmt
+            End If
 
         Next
 
