@@ -1,153 +1,113 @@
-Imports System.Collections.Generic
+Imports System.Web.UI
+Imports System.ComponentModel
+Imports System.Data
 
 Imports Microsoft.SharePoint
-
-#Region " LookupValues "
+#Region " Fields "
 ''' <summary>
-''' One lookup entry: the referenced item's ID and its display text, filled by
-''' Field.LoadLookupValues.
+''' The fields of one list. FieldPrimaryKey is the index of the primary key field, or -1 when none
+''' was added as one.
 ''' </summary>
-Public Class LookupValue
-    Public Property ItemID() As Int32
-        Get
-            Return mItemID
-        End Get
-        Set(ByVal Value As Int32)
-            mItemID = Value
-        End Set
-    End Property
-    Private mItemID As Int32
-    Public Property ItemValue() As String
-        Get
-            Return mItemValue
-        End Get
-        Set(ByVal Value As String)
-            mItemValue = Value
-        End Set
-    End Property
-    Private mItemValue As String
-End Class
-''' <summary>
-''' Item converts the stored object to LookupValue, so any other object added through the inherited
-''' ArrayList methods makes Item throw for that index.
-''' </summary>
-Public Class LookupValues : Inherits ArrayList
-    Public Function Item(ByVal Index As Integer) As LookupValue
-        Return MyBase.Item(Index)
+Public Class Fields : Inherits ArrayListBase(Of Field)
+    ''' <summary>
+    ''' Indicates the internal reference in Field Collection to the field that represents the Primary key of the <see cref="List" />
+    ''' </summary>
+    Friend FieldPrimaryKey As Integer = -1
+    ''' <summary>
+    ''' Copied into _List of every field created by the Add overloads here.
+    ''' </summary>
+    Friend List As SharepointDAL.List
+    ''' <summary>
+    ''' Creates a new Field with the properties provided as params
+    ''' </summary>
+    ''' <param name="Title"><see cref="Field.Title" /></param>
+    ''' <param name="InternalName"><see cref="Field.InternalName" /></param>
+    ''' <param name="SPFieldType"><see cref="Field.Type" /></param>
+    ''' <returns>The newly created Field in the collection.</returns>
+    Public Overloads Function Add(ByVal Title As String, ByVal InternalName As String, ByVal SPFieldType As SPFieldType) As Integer
+        Dim oField As Field = New Field(Title, InternalName, SPFieldType)
+        oField._List = Me.List
+        Return Add(oField)
     End Function
+    ''' <summary>
+    ''' Creates a new Field with the properties provided as params
+    ''' </summary>
+    ''' <param name="Title"><see cref="Field.Title" /></param>
+    ''' <param name="InternalName"><see cref="Field.InternalName" /></param>
+    ''' <param name="SPFieldType"><see cref="Field.Type" /></param>
+    ''' <param name="PrimaryKey"><see cref="Field.PrimaryKey" /></param>
+    ''' <returns>The newly created Field in the collection.</returns>
+    Public Overloads Function Add(ByVal Title As String, ByVal InternalName As String, ByVal SPFieldType As SPFieldType, ByVal PrimaryKey As Boolean) As Integer
+        Dim oField As Field = New Field(Title, InternalName, SPFieldType, PrimaryKey)
+        oField._List = Me.List
+        Add = Add(oField)            ' Add the Field to the collection.
+        ' The index is taken as Count - 1, so this relies on the new field going at the end. A
+        ' later primary key replaces an earlier one.
+        If PrimaryKey = True Then
+            ' Keep the reference to the PrimaryKey field in the private variable FieldPrimaryKey
+            FieldPrimaryKey = Me.Count - 1
+        End If
+    End Function
+    ''' <summary>
+    ''' Creates a new Field with the properties provided as params
+    ''' </summary>
+    ''' <param name="InternalName"><see cref="Field.InternalName" /></param>
+    ''' <param name="Type"><see cref="Field.Type" /></param>
+    ''' <param name="PrimaryKey"><see cref="Field.PrimaryKey" /></param>
+    ''' <returns>The newly created Field in the collection.</returns>
+    Public Overloads Function Add(ByVal InternalName As String, ByVal Type As SPFieldType, ByVal PrimaryKey As Boolean) As Integer
+        Dim oField As Field = New Field(InternalName, Type, PrimaryKey)
+        oField._List = Me.List
+        Add = Add(oField)            ' Add the Field to the collection.
+        ' Same rule as the overload above: the last primary key added wins.
+        If PrimaryKey = True Then
+            ' Keep the reference to the PrimaryKey field in the private variable FieldPrimaryKey
+            FieldPrimaryKey = Me.Count - 1
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Function overloading.
+    ''' </summary>
+    ''' <param name="Index">Index of the field in the collection.</param>
+    ''' <returns>The matching field if exists, nothing_reference if doesen't exist.</returns>
+    Public Default Overloads ReadOnly Property Item(ByVal Index As Integer) As Field
+        Get
+            Return MyBase.Item(Index)
+        End Get
+    End Property
+    ''' <summary>
+    ''' Function overloading.
+    ''' </summary>
+    ''' <param name="InternalName"><see cref="Field.InternalName" />Field Internal Name in the Field Collection.</param>
+    ''' <returns>The matching field if exists, nothing_reference if doesen't exist.</returns>
+    Public Default Overloads ReadOnly Property Item(ByVal InternalName As String) As Field
+        '--MSDN:   Property values are not sorted by internal name  and,  therefore,  cannot be retrieved by using a binary search algorithm.
+        '--The elements of the propertycollection are retrieved in sequence ,so  the  retrieval  time is directly proportional to the index of the element. For example,item(4) is retrieved four times faster than item(16).
+        Get
+            ' Linear scan in insertion order. The first field with a matching InternalName wins,
+            ' and Nothing is returned when none matches.
+            Dim iEnumerator As IEnumerator
+            iEnumerator = Me.GetEnumerator
+            Do While iEnumerator.MoveNext
+                If DirectCast(iEnumerator.Current, Field).InternalName = InternalName Then
+                    Return iEnumerator.Current
+                End If
+            Loop
+            Return Nothing
+        End Get
+    End Property
 End Class
 #End Region
 
-#Region " Field "
+#Region " SPListBase "
 ''' <summary>
-''' Describes one list field. Value and CompleteValue are untyped, and LookupValue holds the lookup
-''' texts joined for display.
+''' Plain list description data with no behaviour of its own.
 ''' </summary>
-Public Class Field : Inherits BaseClass
-    Public ID As System.Guid
+Public Class SPListBase
     Public Title As String
-    Public InternalName As String
-    Public Type As SPFieldType
-    Public TypeAsString As String
-    Public PrimaryKey As Boolean = False
-    Public MaxLenght As Integer
-    '--Values
-    Private mValue As Object = Nothing
-    Private mCompleteValue As Object = Nothing
-    '--Lookup
-    Private mLookupValues As New LookupValues
-    ''' <summary>
-    ''' Friend so loading code can set it. Holds the LookupValues display texts joined by commas.
-    ''' </summary>
-    Friend mLookupValue As String
-    Private mChoiceValue As String
-    '--Bindings
-    Public BoundControls As New BoundControls
-    Public ReadOnly Property ChoiceValue() As String
-        Get
-            Return mChoiceValue
-        End Get
-    End Property
-    Public ReadOnly Property LookupValue() As String
-        Get
-            Return mLookupValue
-        End Get
-    End Property
-    Public Property LookupValues() As LookupValues
-        Set(ByVal Value As LookupValues)
-            mLookupValues = Value
-        End Set
-        Get
-            Return mLookupValues
-        End Get
-    End Property
-    Public Property CompleteValue() As Object
-        Get
-            Return mCompleteValue
-        End Get
-        Set(ByVal Value)
-            mCompleteValue = Value
-        End Set
-    End Property
-    Public Property Value() As Object
-        Get
-            Return mValue
-        End Get
-        Set(ByVal Value)
-            mValue = Value
-        End Set
-    End Property
-    Public _SPField As SPField
-    Public _List As List
-    Public Sub New()
-
-    End Sub
-    Public Sub New(ByVal Title As String, ByVal InternalName As String, ByVal SPFieldType As SPFieldType)
-        Me.InternalName = InternalName
-        Me.Title = Title
-        Me.Type = SPFieldType
-    End Sub
-    Public Sub New(ByVal Title As String, ByVal InternalName As String, ByVal SPFieldType As SPFieldType, ByVal PrimaryKey As Boolean)
-        Me.InternalName = InternalName
-        Me.Title = Title
-        Me.Type = SPFieldType
-        Me.PrimaryKey = PrimaryKey
-    End Sub
-    Public Sub New(ByVal InternalName As String, ByVal SPFieldType As SPFieldType, ByVal PrimaryKey As Boolean)
-        Me.InternalName = InternalName
-        Me.Title = ""
-        Me.Type = SPFieldType
-        Me.PrimaryKey = PrimaryKey
-    End Sub
-    ''' <summary>
-    ''' Clears and refills the current LookupValues collection in place, so anyone holding that same
-    ''' collection sees the change. Example: values "Red" and "Blue" give LookupValue "Red,Blue",
-    ''' and an empty collection gives "".
-    ''' </summary>
-    Friend Sub LoadLookupValues(ByVal SPFieldLookUpValueCollection As Microsoft.SharePoint.SPFieldLookupValueCollection)
-        Me.LookupValues.Clear()
-        Me.mLookupValue = ""
-        For Each iSPFieldLookUpValue As SPFieldLookupValue In SPFieldLookUpValueCollection
-            Dim oLookUpValue As New LookupValue
-            ' An entry that throws is recorded through SetError and left out, and the loop goes
-            ' on. Only the last such error is kept.
-            Try
-                With oLookUpValue
-                    .ItemID = iSPFieldLookUpValue.LookupId
-                    .ItemValue = iSPFieldLookUpValue.LookupValue
-                    Me.mLookupValue &= .ItemValue.ToString & ","
-                End With
-                Me.LookupValues.Add(oLookUpValue)
-            Catch ex As Exception
-                Me.SetError(ex, Err.Number, "Field.LoadLookupValues", Err.Description)
-            End Try
-        Next
-        Dim iLen As Integer
-        iLen = Len(mLookupValue)
-        ' Drops the trailing comma, so a lone empty value gives "".
-        If iLen > 0 Then
-            mLookupValue = Mid(mLookupValue, 1, iLen - 1)
-        End If
-    End Sub
+    Public Description As String
+    Public BaseType As SPBaseType
+    Public SPListID As New Guid
 End Class
 #End Region
