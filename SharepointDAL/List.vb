@@ -496,7 +496,6 @@ Public Class List
     ''' Returns -1 when the schema has no MaxLength attribute.
     ''' </summary>
     Private Function GetMaxLenght(ByVal SPField As Microsoft.SharePoint.SPField) As Integer
-        GetMaxLenght = -1
         Dim sXML As String = SPField.SchemaXml
         Dim XmlDoc As New Xml.XmlDocument
         XmlDoc.LoadXml(sXML)
@@ -558,7 +557,6 @@ Public Class List
         Dim ofield As Field
         Dim TargetColumnType As SPFieldType = SPFieldType.Invalid
         Dim spLookup As Microsoft.SharePoint.SPFieldLookup
-        Dim spsfValue As Microsoft.SharePoint.SPFieldLookupValue = Nothing
         Dim StartingCulture As String = My.Application.Culture.Name
         Dim FolderSPRelativeUrl As Microsoft.SharePoint.SPFolder
         'Create Single Document "added datarow"
@@ -784,8 +782,7 @@ Public Class List
 
     End Function
     Private Function GetByteArrayAsStream(ByVal ByteArray() As Byte) As System.IO.Stream
-        Dim stramObj As System.IO.Stream = New System.IO.MemoryStream(ByteArray)
-        Return stramObj
+        Return New System.IO.MemoryStream(ByteArray)
     End Function
     Private Function GetStreamAsByteArray(stream As System.IO.Stream) As Byte()
         Dim streamLength As Integer = Convert.ToInt32(stream.Length)
@@ -932,9 +929,7 @@ Public Class List
         ' Nothing means there is nothing to save, and 0 is returned.
         If Information.IsNothing(DataTable) Then Return 0
 
-        Dim fieldGuid As Guid
-        Dim fieldName, fieldTitle As String
-        Dim FieldInternalName As String
+        Dim fieldName As String
         Dim fieldValue
         Dim ID As Integer
 
@@ -942,10 +937,6 @@ Public Class List
         Dim drow As DataRow
 
         Dim spLookup As SPFieldLookup
-        Dim spsfValue As SPFieldLookupValue = Nothing
-
-        fieldGuid = Nothing
-        spsfValue = Nothing
 
         fieldName = ""
         notyet = False
@@ -981,7 +972,6 @@ Public Class List
                     Else
                         If ID <> Nothing Then
                             _SPListItem = GetItemByIDCAML(ID)
-                            ID = ID
                         End If
                     End If
             End Select
@@ -1001,13 +991,9 @@ Public Class List
                                 _SPListItem = _SPListItemCollection.Add()
                                 For Each el As Field In FieldsCollection
                                     fieldName = el.InternalName
-                                    fieldTitle = el.Title
                                     ' The row needs a column named by the internal name of every
                                     ' field in FieldsCollection, as GetDataTable creates.
                                     fieldValue = drow.Item(fieldName)
-
-                                    FieldInternalName = el.InternalName
-                                    fieldGuid = el.ID
 
                                     If Not el._SPField.ReadOnlyField Then
                                         If Not fieldValue Is DBNull.Value Then
@@ -1046,11 +1032,7 @@ Public Class List
                         If ID <> Nothing Then
                             For Each el As Field In FieldsCollection
                                 fieldName = el.InternalName
-                                fieldTitle = el.Title
                                 fieldValue = drow.Item(fieldName)
-
-                                FieldInternalName = el.InternalName
-                                fieldGuid = el.ID
 
                                 If Not el._SPField.ReadOnlyField Then
                                     If Not fieldValue Is DBNull.Value Then
@@ -1200,28 +1182,20 @@ Public Class List
     ''' </summary>
     Public Event DataTableLoaded(ByRef Cancel As Boolean)
     Private mGetDataTableCancel As Boolean = False
-    Private mLoadAllCancel As Boolean = False
     Private mDistinct As Boolean = False
     ''' <summary>
     ''' Builds one column per field, named by internal name with the title as caption, then fills
     ''' the rows from the list query.
     ''' </summary>
     Public Function GetDataTable(ByVal Paged As Boolean, ByVal DisposeSPlistItemCollection As Boolean, ByVal Distinct As Boolean, ParamArray Fields() As String) As DataTable
-        Dim FieldTitle As String
-
         Dim MyField As Field
 
         Dim FieldInternalName As String
-        Dim iFieldCounter As Integer = 0
 
         ResetError()
         'based on columns read from gridview build dstable
         DataTable = New DataTable
         Dim dView As DataView
-        Dim LookupValue As String = ""
-        Dim LookupId As String = ""
-        Dim UserLoginName As String = ""
-        Dim NumberDecimalSeparator As System.Globalization.NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
 
         DataTable.TableName = ListName
         DataTable.Columns.Clear()
@@ -1305,7 +1279,6 @@ Public Class List
 
     End Function
     Private Sub GetDataTableReadData()
-        Dim bPaged As Boolean = True
         CreateQuery()
         mCurrentPage = 0
         mGetDataTableCancel = False
@@ -1328,10 +1301,10 @@ Public Class List
                         GetDataTableSetField()
                     End If
                     RaiseEvent DataTableLoaded(mGetDataTableCancel)
-                ' bPaged is True, so this is the paged case. Each pass reads one page of at most
-                ' RowLimit items and appends it to the same DataTable. 1,200 items with RowLimit
-                ' 500 give pages of 500, 500 and 200, and three DataTableLoaded events.
-                Case bPaged
+                ' The paged case. Each pass reads one page of at most RowLimit items and appends it
+                ' to the same DataTable. 1,200 items with RowLimit 500 give pages of 500, 500 and
+                ' 200, and three DataTableLoaded events.
+                Case True
                     Do
                         _SPListItemCollection = _SPList.GetItems(_SPQuery)
                         mItemsCount = _SPListItemCollection.Count
@@ -1379,7 +1352,6 @@ Public Class List
         Dim msTemp As String = ""
         Dim msTempColon As String = ""
         Dim NumberDecimalSeparator As System.Globalization.NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
-        Dim sTemp As String = ""
         Dim iColonPos As Integer = 0
         Dim oSPListItem As Microsoft.SharePoint.SPListItem = Nothing
 
@@ -1391,7 +1363,6 @@ Public Class List
             Dim myrow As DataRow = DataTable.NewRow
             For Each MyField In FieldsCollection
 
-                sLookUpValue = Nothing
                 sLookUpValue = oSPListItem(MyField.InternalName)
 
                 FieldInternalName = MyField.InternalName
@@ -2078,7 +2049,6 @@ Public Class List
         Dim msTempColon As String = ""
         Dim NumberDecimalSeparator As System.Globalization.NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
         Dim TargetColumnType As SPFieldType
-        Dim DateTimeFormat As DateTimeFormatInfo = CultureInfo.CurrentCulture.DateTimeFormat
         Dim iColonPos As Integer = 0
         ' With CurrentItem 0 nothing is read, and the fields keep the values they had before.
         If mCurrentItem = 0 Then
@@ -2167,7 +2137,6 @@ Public Class List
                             LookupValue = ""
                             Select Case _SPListItem(MyField.InternalName).GetType.FullName
                                 Case "System.String"
-                                    msTemp = objvalue.ToString
                                     ' A single lookup is stored as "id;#value": for "5;#Rome"
                                     ' Value becomes 5 and mLookupValue "Rome". The type check
                                     ' above reads by InternalName, not by Title.
@@ -2208,7 +2177,6 @@ Public Class List
                             LookupValue = ""
                             Select Case _SPListItem(MyField.InternalName).GetType.FullName
                                 Case "System.String"
-                                    msTemp = objvalue.ToString
                                     ' For a single user, Value becomes the numeric user ID and
                                     ' mLookupValue the display name.
                                     uservalueObj = New SPFieldUserValue(_SPWeb, CStr(_SPListItem(MyField.InternalName)))
@@ -2227,9 +2195,6 @@ Public Class List
 
                     Case SPFieldType.WorkflowStatus
                     Case SPFieldType.WorkflowEventType
-
-                    Case Else
-                        objvalue = objvalue
                 End Select
             End If
         Next
@@ -2242,7 +2207,6 @@ Public Class List
     ''' </summary>
     Private Function GetSPFields() As Integer
         Dim MyField As Field
-        Dim ColumnType As Microsoft.SharePoint.SPFieldType = Nothing
 
 
         ResetError()
@@ -2290,13 +2254,6 @@ Public Class List
     ''' </summary>
     Private Function GetFields(ByVal ClassObj As Object) As Integer
 
-        Dim i As Integer
-
-
-        Dim aReflFieldInfo2(0) As System.Reflection.FieldInfo
-        Dim iFoundFields As Integer = 0
-        Dim sClass As String = ""
-        Dim sDelim As String = "@"
         Dim oField As Field
 
         ResetError()
@@ -2305,7 +2262,6 @@ Public Class List
         Select Case InterfaceMode
             Case InterfaceModeEnum.Property
                 mRefPropertiesInfo = rGetProperties(Me)
-                ReDim aReflFieldInfo2(mRefPropertiesInfo.Length)
                 For Each mRefPropertyInfo In mRefPropertiesInfo
                     ' Matches any property whose type is named Field, compared case-insensitively.
                     If UCase(mRefPropertyInfo.PropertyType.Name) = "FIELD" Then
@@ -2314,14 +2270,10 @@ Public Class List
                         Me.FieldsCollection.Add(oField)
 
                         mFieldsList = mFieldsList & oField.InternalName & ","
-
-                        iFoundFields += 1
                     End If
-                    i += 1
                 Next
             Case InterfaceModeEnum.Private, InterfaceModeEnum.Public
                 mRefFieldsInfo = rGetFields(Me)
-                ReDim aReflFieldInfo2(mRefFieldsInfo.Length)
                 For Each mRefFieldInfo In mRefFieldsInfo
                     If UCase(mRefFieldInfo.FieldType.Name) = "FIELD" Then
 
@@ -2345,15 +2297,9 @@ Public Class List
 
 
                         mFieldsList = mFieldsList & oField.InternalName & ","
-
-                        iFoundFields += 1
                     End If
-                    i += 1
                 Next
         End Select
-        If iFoundFields > 1 Then 'lImites the used space
-            ReDim Preserve aReflFieldInfo2(iFoundFields - 1)
-        End If
 
         GetFields = 0
 

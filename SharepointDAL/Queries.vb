@@ -298,20 +298,15 @@ Public Class CAMLQuery
         Dim sQuery As String = ""
         Dim sFilter As String = ""
         Dim sSubFilter As String = ""
-        Dim sSubLogicalOperator As String
         Dim sAllFilters As String = ""
         Dim sCAMLStartFilter As String = "<Where>" & ControlChars.NewLine
         Dim sCAMLEndFilter As String = "</Where>" & ControlChars.NewLine
         Dim sOrderBy As String = ""
 
-        Dim iGroupPosition As Integer = 0
-        Dim iSubCounter As Integer = 0
         Dim oWhereField As WhereField = Nothing
-        Dim oSelectedWhereField As WhereField = Nothing
         Dim oCurrentWhereFields As New WhereFields
         Dim iOrdinalPosition As Integer = 0
         Dim iFieldOrdinalPosition As Integer = 0
-        Dim sDobleQ As String = """"
         Dim sSelectedAndEndLogicalOperator As LogicOperator = LogicOperator.None
         Dim sSelectedEndLogicalOperator As LogicOperator = LogicOperator.None
 
@@ -409,20 +404,17 @@ Public Class CAMLQuery
     ''' </summary>
     Private Function BuildCAMLBlock(ByVal FIlters As WhereFields) As String
         Dim oWhereField As WhereField
-        Dim iFilter, iAddd, REqualsCount As Integer
+        Dim iFilter, iAddd As Integer
         Dim sFilters As String
         Dim oValue As Object
-        Dim sEqualFilters, sALLEqualfilters, sDobleQ As String
+        Dim sDobleQ As String
         Dim bEqualFilterAdded As Boolean = False
         Dim sLogicOperator As LogicOperator
-        Dim oWhereFields As WhereFields
-        Dim sEqualsLogicoperator As LogicOperator
         sFilters = ""
         sDobleQ = """"
-        oValue = New Object
         For iFilter = 1 To FIlters.Count
             oWhereField = CType(FIlters.Item(iFilter - 1), WhereField)
-            sLogicOperator = DirectCast(oWhereField.LogicOperator, LogicOperator)
+            sLogicOperator = oWhereField.LogicOperator
             ' DateTime fields need a Value convertible to DateTime. It is written as an ISO 8601
             ' string.
             If oWhereField.Field.Type = SPFieldType.DateTime Then
@@ -436,7 +428,7 @@ Public Class CAMLQuery
                 ' far.
                 If iFilter = 1 Then
                     sFilters &= Me.sComparisionOperators(CInt(.ComparisionOperator)) & "<FieldRef Name=" & sDobleQ & .Field.InternalName & sDobleQ & "/>"
-                    Select Case CType(.ComparisionOperator, ComparisionOperator)
+                    Select Case .ComparisionOperator
                         ' IsNull and IsNotNull get no Value element. All other operators call
                         ' oValue.ToString, so Value must not be Nothing. The Type attribute is the
                         ' SPFieldType name, such as "Text".
@@ -447,7 +439,7 @@ Public Class CAMLQuery
                     sFilters &= Me.cComparisionOperators(CInt(.ComparisionOperator))
                 ElseIf (iFilter Mod 2) = 0 And Not bEqualFilterAdded Then
                     sFilters &= Me.sComparisionOperators(CInt(.ComparisionOperator)) & "<FieldRef Name=" & sDobleQ & .Field.InternalName & sDobleQ & "/>"
-                    Select Case CType(.ComparisionOperator, ComparisionOperator)
+                    Select Case .ComparisionOperator
                         Case SharepointDAL.ComparisionOperator.IsNotNull, SharepointDAL.ComparisionOperator.IsNull
                         Case Else
                             sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & System.Security.SecurityElement.Escape(oValue.ToString) & "</Value>"
@@ -460,7 +452,7 @@ Public Class CAMLQuery
                     iAddd += 1
                     sFilters &= Me.cLogicsOperators(CInt(.LogicOperator))
                     sFilters &= Me.sComparisionOperators(CInt(.ComparisionOperator)) & "<FieldRef Name=" & sDobleQ & .Field.InternalName & sDobleQ & "/>"
-                    Select Case CType(.ComparisionOperator, ComparisionOperator)
+                    Select Case .ComparisionOperator
                         Case SharepointDAL.ComparisionOperator.IsNotNull, SharepointDAL.ComparisionOperator.IsNull
                         Case Else
                             sFilters &= "<Value Type=" & sDobleQ & Me.GetFieldType(.Field).ToString & sDobleQ & ">" & System.Security.SecurityElement.Escape(oValue.ToString) & "</Value>"

@@ -80,20 +80,10 @@ Public Class xWhereFieldsGroup
         Dim EndWhereTag As String
         Dim prevLogicOperator As LogicOperator
         Dim orderBy As String = ""
-        Dim Content As String = ""
-        Dim order As Integer = 0
-        Dim nCriterias As Integer = 0
-        Dim lastWhereField As WhereField = Nothing
-        Dim OrderByField As OrderByField = Nothing
         Dim TempFields As New WhereFields
         Dim GroupCount As Integer = 0
-        Dim TotalCount As Integer
 
-        TotalCount = Me.Count
-        Dim quote As String = """"
         prevLogicOperator = LogicOperator.None
-
-        Dim SortCriteria As String
 
         Dim X As WhereFields
 
@@ -108,25 +98,21 @@ Public Class xWhereFieldsGroup
             Dim groupsStmt As String = whereStmt
             whereStmt = ""
 
-            SortCriteria = "LogicOperator"
             ' Sorting by LogicOperator puts fields that share an operator next to each other, so
             ' the loop below sees each operator as one run. An empty group gives max -1, and the
             ' sort does nothing.
-            SortObjectCol(X, 0, X.Count - 1, SortCriteria)
+            SortObjectCol(X, 0, X.Count - 1, "LogicOperator")
 
             For Each whereField In X
-
-
-                Dim current As WhereField = whereField
 
                 ' The first field of each group sets the operator that the rest of the group is
                 ' compared against.
                 If GroupCount = 0 Then
-                    prevLogicOperator = current.LogicOperator
+                    prevLogicOperator = whereField.LogicOperator
                 End If
 
 
-                If current.LogicOperator = prevLogicOperator Then
+                If whereField.LogicOperator = prevLogicOperator Then
                     'Then add that CAML to a temporary string variable
                     TempFields.Add(whereField)
                 Else
@@ -135,7 +121,7 @@ Public Class xWhereFieldsGroup
                     If Not whereStmt = "" Then
                         ' The first block goes in bare. A later block and the statement before
                         ' it go together inside the tags of the current field's logic operator.
-                        whereStmt = sLogicsOperators(current.LogicOperator) + whereStmt + BuildCAMLBlock(TempFields) + cLogicsOperators(current.LogicOperator)
+                        whereStmt = sLogicsOperators(whereField.LogicOperator) + whereStmt + BuildCAMLBlock(TempFields) + cLogicsOperators(whereField.LogicOperator)
 
                     Else
 
@@ -146,7 +132,7 @@ Public Class xWhereFieldsGroup
                     TempFields.Clear()
                     ' The field that broke the run starts the next run, with its operator.
                     TempFields.Add(whereField)
-                    prevLogicOperator = current.LogicOperator
+                    prevLogicOperator = whereField.LogicOperator
 
                 End If
 
@@ -155,7 +141,7 @@ Public Class xWhereFieldsGroup
                     'Add the contents of the temporary content string to the main CAML string
                     If Not whereStmt = "" Then
 
-                        whereStmt = sLogicsOperators(current.LogicOperator) + whereStmt + BuildCAMLBlock(TempFields) + cLogicsOperators(current.LogicOperator)
+                        whereStmt = sLogicsOperators(whereField.LogicOperator) + whereStmt + BuildCAMLBlock(TempFields) + cLogicsOperators(whereField.LogicOperator)
 
                     Else
 
@@ -168,9 +154,6 @@ Public Class xWhereFieldsGroup
                     TempFields.Clear()
 
                 End If
-
-                current = Nothing
-
 
                 GroupCount = GroupCount + 1
 
@@ -211,8 +194,6 @@ Public Class xWhereFieldsGroup
         Dim c As Integer = 0
         Dim findOR As Boolean = False
         Dim quote As String = """"
-
-        Value = New Object
 
         For i = 1 To FIlters.Count
             WhereField = CType(FIlters.Item(i - 1), WhereField)
@@ -301,7 +282,6 @@ Public Class xWhereFieldsGroup
         End If
 
         Content = StartGr & Content & CloseGr
-        BuildCAMLBlock = Content
 
         Return Content
     End Function
