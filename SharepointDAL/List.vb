@@ -1348,10 +1348,10 @@ Public Class List
         Dim uservalueObj As Microsoft.SharePoint.SPFieldUserValue
         Dim uservalueCollObj As Microsoft.SharePoint.SPFieldUserValueCollection
         Dim uservalueUserObj As Microsoft.SharePoint.SPUser
-        Dim sLookUpValue
+        Dim objvalue
         Dim msTemp As String = ""
         Dim msTempColon As String = ""
-        Dim NumberDecimalSeparator As System.Globalization.NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
+        Dim NumberFormat As System.Globalization.NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
         Dim iColonPos As Integer = 0
         Dim oSPListItem As Microsoft.SharePoint.SPListItem = Nothing
 
@@ -1363,80 +1363,80 @@ Public Class List
             Dim myrow As DataRow = DataTable.NewRow
             For Each MyField In FieldsCollection
 
-                sLookUpValue = oSPListItem(MyField.InternalName)
+                objvalue = oSPListItem(MyField.InternalName)
 
                 FieldInternalName = MyField.InternalName
                 iColonPos = 0
                 msTemp = ""
                 msTempColon = ""
 
-                ' This reads as (sLookUpValue Is Nothing) = False. Only non-null values are
+                ' This reads as (objvalue Is Nothing) = False. Only non-null values are
                 ' copied, so an empty server value leaves the column DBNull.
-                If sLookUpValue Is Nothing = False Then
+                If objvalue Is Nothing = False Then
                     Select Case GetFieldType(MyField)
                         Case SPFieldType.AllDayEvent
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Attachments
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Boolean
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Calculated
-                            msTemp = sLookUpValue.ToString
+                            msTemp = objvalue.ToString
                             iColonPos = msTemp.IndexOf(";")
                             ' Without ";" the column stays DBNull. "float;#2.75" is converted as
                             ' in GetCurrentItem. The column is typed String, so the number or date
                             ' is stored converted to text.
                             If iColonPos > 0 Then
                                 msTempColon = msTemp.Substring(0, iColonPos)
-                                sLookUpValue = msTemp.Substring(iColonPos + 2)
+                                objvalue = msTemp.Substring(iColonPos + 2)
 
                                 Select Case msTempColon
                                     Case "float"
-                                        Select Case NumberDecimalSeparator.NumberDecimalSeparator
+                                        Select Case NumberFormat.NumberDecimalSeparator
                                             Case ","
                                                 'SPFieldCalculated number float is with colon "." but DataColumn doesn't like that
-                                                sLookUpValue = Replace(sLookUpValue, ".", ",")
+                                                objvalue = Replace(objvalue, ".", ",")
                                             Case Else
                                         End Select
-                                        sLookUpValue = Convert.ToDouble(sLookUpValue)
+                                        objvalue = Convert.ToDouble(objvalue)
                                     Case "datetime"
-                                        sLookUpValue = Convert.ToDateTime(sLookUpValue)
+                                        objvalue = Convert.ToDateTime(objvalue)
                                 End Select
-                                myrow.Item(FieldInternalName) = sLookUpValue
+                                myrow.Item(FieldInternalName) = objvalue
                             End If
 
                         Case SPFieldType.Choice
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Computed
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.ContentTypeId
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Counter
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.CrossProjectLink
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Currency
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.DateTime
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.[Error]
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.File
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.GridChoice
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.Guid
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Integer
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.Invalid
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Lookup
-                            msTemp = sLookUpValue.ToString
+                            msTemp = objvalue.ToString
                             iColonPos = msTemp.IndexOf(";")
                             If iColonPos > 0 Then
                                 ' The column holds the lookup ID: "5;#Rome" stores 5. A
@@ -1447,14 +1447,14 @@ Public Class List
                             If IncludeLookUpValuesInDataTable Then
                                 LookupValue = ""
                                 LookupId = ""
-                                Select Case sLookUpValue.GetType.FullName
+                                Select Case objvalue.GetType.FullName
                                     Case "System.String"
                                         ' For "5;#Rome" the "$" column gets "Rome" and "$ID" gets
                                         ' "5".
                                         LookupValue = msTemp.Substring(iColonPos + 2)
                                         LookupId = myrow.Item(FieldInternalName)
                                     Case "Microsoft.SharePoint.SPFieldLookupValueCollection"
-                                        lookupvalueCollObj = sLookUpValue
+                                        lookupvalueCollObj = objvalue
                                         For Each lookupvalueObj In lookupvalueCollObj
                                             LookupValue &= lookupvalueObj.LookupValue.ToString & ","
                                             LookupId &= lookupvalueObj.LookupId.ToString & ","
@@ -1469,37 +1469,37 @@ Public Class List
                             End If
 
                         Case SPFieldType.MaxItems
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.ModStat
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.MultiChoice
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.Note
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.Number
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.PageSeparator
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.Recurrence
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Text
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.ThreadIndex
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
                         Case SPFieldType.Threading
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.URL
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.User
-                            msTemp = sLookUpValue.ToString
+                            msTemp = objvalue.ToString
                             iColonPos = msTemp.IndexOf(";")
                             If iColonPos > 0 Then
                                 myrow.Item(FieldInternalName) = Int32.Parse(msTemp.Substring(0, iColonPos))
@@ -1508,7 +1508,7 @@ Public Class List
                                 LookupValue = ""
                                 LookupId = ""
                                 LoginName = ""
-                                Select Case sLookUpValue.GetType.FullName
+                                Select Case objvalue.GetType.FullName
                                     Case "System.String"
                                         LookupValue = msTemp.Substring(iColonPos + 2)
                                         LookupId = myrow.Item(FieldInternalName)
@@ -1517,7 +1517,7 @@ Public Class List
                                         uservalueUserObj = MyField._List._SPWeb.AllUsers.GetByID(CInt(Val(LookupId)))
                                         LoginName = uservalueUserObj.LoginName
                                     Case "Microsoft.SharePoint.SPFieldUserValueCollection"
-                                        uservalueCollObj = sLookUpValue
+                                        uservalueCollObj = objvalue
                                         For Each uservalueObj In uservalueCollObj
                                             LookupValue &= uservalueObj.LookupValue.ToString & ","
                                             LookupId &= uservalueObj.LookupId.ToString & ","
@@ -1539,10 +1539,10 @@ Public Class List
                                 myrow.Item(FieldInternalName & "$LoginName") = LoginName
                             End If
                         Case SPFieldType.WorkflowStatus
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                         Case SPFieldType.WorkflowEventType
-                            myrow.Item(FieldInternalName) = sLookUpValue
+                            myrow.Item(FieldInternalName) = objvalue
 
                     End Select
                 End If
@@ -2047,7 +2047,7 @@ Public Class List
         Dim objvalue
         Dim msTemp As String = ""
         Dim msTempColon As String = ""
-        Dim NumberDecimalSeparator As System.Globalization.NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
+        Dim NumberFormat As System.Globalization.NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
         Dim TargetColumnType As SPFieldType
         Dim iColonPos As Integer = 0
         ' With CurrentItem 0 nothing is read, and the fields keep the values they had before.
@@ -2106,7 +2106,7 @@ Public Class List
 
                             Select Case msTempColon
                                 Case "float"
-                                    Select Case NumberDecimalSeparator.NumberDecimalSeparator
+                                    Select Case NumberFormat.NumberDecimalSeparator
                                         Case ","
                                             'SPFieldCalculated number float is with colon "." but DataColumn doesn't like that
                                             objvalue = Replace(objvalue, ".", ",")
