@@ -133,49 +133,39 @@ Public Class Form1
         End Function
     End Class
 #End Region
-    Private d As DataTable
-
     Private SPweb As Microsoft.SharePoint.SPWeb
     Private SPSite As Microsoft.SharePoint.SPSite
     ''' <summary>
-    ''' WithEvents is what connects x_DataTableLoaded. All buttons share this one instance.
+    ''' WithEvents is what connects myTestList_DataTableLoaded. All buttons share this one
+    ''' instance.
     ''' </summary>
-    Private WithEvents x As New TESTLIST
-    Dim myTestList As New TESTLIST
-    Dim dt As DataTable
+    Private WithEvents myTestList As New TESTLIST
 
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Dim myWhereGroupField As New WhereFields
-        Dim mySecondWhereGroupField As New WhereFields
-        Dim myOrderByGroup As New OrderByFields
-        Dim PageSize As Integer
-        Dim PagingInfo As String = ""
 
         ' This replaces the "Shared Documents" name set in the TESTLIST constructor.
-        x.ListName = "TestList"
-        x.Init("http://sharepoint.example", "")
+        myTestList.ListName = "TestList"
+        myTestList.Init("http://sharepoint.example", "")
         ' TextBox1 is the upper bound and TextBox2 the lower one. For example, 500 and 100 select
         ' Number from 100 to 500. If TextBox2 is greater than TextBox1, both conditions cannot
         ' hold, so nothing matches.
-        myWhereGroupField.Add(x.Number, ComparisionOperator.LessThanOrEqualTo, TextBox1.Text, LogicOperator.[AND])
-        myWhereGroupField.Add(x.Number, ComparisionOperator.GreaterThanOrEqualTo, TextBox2.Text, LogicOperator.[AND])
+        myWhereGroupField.Add(myTestList.Number, ComparisionOperator.LessThanOrEqualTo, TextBox1.Text, LogicOperator.[AND])
+        myWhereGroupField.Add(myTestList.Number, ComparisionOperator.GreaterThanOrEqualTo, TextBox2.Text, LogicOperator.[AND])
         ' Clearing runs before the new group is added, so each Load starts from this click's
         ' conditions only.
-        x.CAMLQuery.Clear()
-        x.CAMLQuery.WhereFieldsGroup.Add(myWhereGroupField, SharepointDAL.LogicOperator.[AND])
-        PagingInfo = x.CAMLQuery.BuildCAMLQueryString()
+        myTestList.CAMLQuery.Clear()
+        myTestList.CAMLQuery.WhereFieldsGroup.Add(myWhereGroupField, SharepointDAL.LogicOperator.[AND])
 
-        x.Paged = True
+        myTestList.Paged = True
 
-        x.RowLimit = 0
-        x.IncludeLookUpValuesInDataTable = True
+        myTestList.RowLimit = 0
+        myTestList.IncludeLookUpValuesInDataTable = True
 
-        PageSize = 0
-        Dim Pagingcookie() As Byte = Nothing
-        x.LoadAll()
+        myTestList.LoadAll()
 
-        DataGridView1.DataSource = x.GetDataTable()
+        DataGridView1.DataSource = myTestList.GetDataTable()
 
     End Sub
 
@@ -183,8 +173,8 @@ Public Class Form1
 
         ' Init is called only in Button2_Click, so Load must run before this, and the edits
         ' written back are those made in the grid bound there.
-        MsgBox(x.UpdateFromDataTable)
-        MsgBox(x.ErrorMessage)
+        MsgBox(myTestList.UpdateFromDataTable)
+        MsgBox(myTestList.ErrorMessage)
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -202,26 +192,26 @@ Public Class Form1
 
     Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
         'Creazione di una lista
-        Dim y As New Web
-        y.OpenWeb("Http://sharepoint.example")
-        y.CreateList("CiccioéPoll", "dfsdksòdskdòsk", Microsoft.SharePoint.SPListTemplateType.GenericList)
+        Dim oWeb As New Web
+        oWeb.OpenWeb("Http://sharepoint.example")
+        oWeb.CreateList("CiccioéPoll", "dfsdksòdskdòsk", Microsoft.SharePoint.SPListTemplateType.GenericList)
     End Sub
 
     Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         'Inserimento batch
 
         For i As Integer = 30001 To 100000
-            ' This uses the same x that Load initialises, so Load must run first. The loop inserts
-            ' 70,000 items (30001 to 100000), and each Update saves one item.
-            x.AddNew()
-            x.Title.Value = i.ToString
-            x._String.Value = "Item " & i.ToString
+            ' This uses the same myTestList that Load initialises, so Load must run first. The loop
+            ' inserts 70,000 items (30001 to 100000), and each Update saves one item.
+            myTestList.AddNew()
+            myTestList.Title.Value = i.ToString
+            myTestList._String.Value = "Item " & i.ToString
 
-            x.Number.Value = i
-            x.DateTime.Value = Now()
-            x.Update()
+            myTestList.Number.Value = i
+            myTestList.DateTime.Value = Now()
+            myTestList.Update()
             ' DoEvents keeps the form responsive during the long loop, but it also lets other
-            ' button clicks run in the middle of it, on the same x.
+            ' button clicks run in the middle of it, on the same myTestList.
             Application.DoEvents()
 
         Next
@@ -232,7 +222,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub x_DataTableLoaded(ByRef Cancel As Boolean) Handles x.DataTableLoaded
+    Private Sub myTestList_DataTableLoaded(ByRef Cancel As Boolean) Handles myTestList.DataTableLoaded
 
     End Sub
 End Class
