@@ -17,8 +17,8 @@ Public Class Form1
         Dim query As New SPQuery
         Dim wf As SPField
 
-        Dim vT As String = ""
-        Dim mClass As String = ""
+        Dim vCode As String = ""
+        Dim vInterfaceMode As String = ""
 
         sqlxml &= "<Query>"
         sqlxml &= "<Where>"
@@ -30,10 +30,9 @@ Public Class Form1
 
         Dim oSite As New SPSite(SiteUrl)
         Dim oRoot As SPWeb = oSite.RootWeb
-        Dim sSub As String = SubSite
-        Dim oWeb As SPWeb = oSite.AllWebs(sSub)
+        Dim oWeb As SPWeb = oSite.AllWebs(SubSite)
 
-        MsgBox(SiteUrl & vbNewLine & oRoot.Url & vbNewLine & sSub)
+        MsgBox(SiteUrl & vbNewLine & oRoot.Url & vbNewLine & SubSite)
 
         Dim oMyList As SPList = oWeb.Lists(ListName)
         Dim itemCollection As SPListItemCollection
@@ -47,23 +46,23 @@ Public Class Form1
         ' characters pass through unchanged.
         Dim vClassName As String = Replace(oMyList.Title, " ", "_")
 
-        vT += "'------------------------------------------------------------------------------" & vbNewLine
-        vT += "' Class Definition for Sharepoint List: " & oMyList.Title & vbNewLine
-        vT += "' Site   : " & oWeb.Url & vbNewLine
+        vCode += "'------------------------------------------------------------------------------" & vbNewLine
+        vCode += "' Class Definition for Sharepoint List: " & oMyList.Title & vbNewLine
+        vCode += "' Site   : " & oWeb.Url & vbNewLine
 
-        vT += "' Date   :" & DateAndTime.Now.Date.ToShortDateString & vbNewLine
-        vT += "' Author :" & vbNewLine
-        vT += "'------------------------------------------------------------------------------" & vbNewLine
+        vCode += "' Date   :" & DateAndTime.Now.Date.ToShortDateString & vbNewLine
+        vCode += "' Author :" & vbNewLine
+        vCode += "'------------------------------------------------------------------------------" & vbNewLine
 
-        vT += "Public Class " & vClassName & vbNewLine
-        vT += "       Inherits SharepointDAL.List" & vbNewLine
+        vCode += "Public Class " & vClassName & vbNewLine
+        vCode += "       Inherits SharepointDAL.List" & vbNewLine
 
         Select Case cbBuildOption.SelectedIndex
             Case 0, 1, 2, 3
                 ' Options 0 and 1 write Public members, 2 and 3 Private ones; 1 and 3 set the
                 ' Field's properties in a With block instead of its constructor.
                 Dim vAccess As String = IIf(cbBuildOption.SelectedIndex < 2, "Public", "Private")
-                mClass = "InterfaceMode." & vAccess
+                vInterfaceMode = "InterfaceMode." & vAccess
 
                 For Each wf In oMyList.Fields
                     With wf
@@ -73,21 +72,21 @@ Public Class Form1
                             ' The generated code names SharepointDAL.SPFieldType.<TypeAsString>,
                             ' so it compiles only if that type has a member with that exact name.
                             If cbBuildOption.SelectedIndex Mod 2 = 0 Then
-                                vT += "   " & vAccess & " " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
+                                vCode += "   " & vAccess & " " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
                             Else
-                                vT += "   " & vAccess & " " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field With {.Title = " & vQ & .Title & vQ & ", .InternalName = " & vQ & .InternalName & vQ & ", .Type = SharepointDAL.SPFieldType." & .TypeAsString & "}" & vbNewLine
+                                vCode += "   " & vAccess & " " & Replace(.Title, " ", "_") & " as New SharepointDAL.Field With {.Title = " & vQ & .Title & vQ & ", .InternalName = " & vQ & .InternalName & vQ & ", .Type = SharepointDAL.SPFieldType." & .TypeAsString & "}" & vbNewLine
                             End If
                         End If
                     End With
                 Next
 
             Case 4
-                mClass = "InterfaceMode.Property"
+                vInterfaceMode = "InterfaceMode.Property"
 
                 For Each wf In oMyList.Fields
                     With wf
                         If Not .FromBaseType Or .InternalName = "ID" Or .InternalName = "Title" Then
-                            vT += "   Private p" & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
+                            vCode += "   Private p" & Replace(.Title, " ", "_") & " as New SharepointDAL.Field(" & vQ & .Title & vQ & "," & vQ & .InternalName & vQ & ", SharepointDAL.SPFieldType." & .TypeAsString & ")" & vbNewLine
                         End If
                     End With
                 Next
@@ -99,29 +98,29 @@ Public Class Form1
                             ' Identifiers differ only where spaces were, so titles "A B" and "A_B"
                             ' both become "A_B" and collide in the generated class.
                             Dim vName As String = Replace(.Title, " ", "_")
-                            vT += "   Property " & vName & " as SharepointDAL.Field" & vbNewLine
-                            vT += "       Get" & vbNewLine
-                            vT += "           " & vName & " = p" & vName & vbNewLine
-                            vT += "       End Get" & vbNewLine
-                            vT += "       Set(ByVal value As SharepointDAL.Field)" & vbNewLine
-                            vT += "           p" & vName & " = value" & vbNewLine
-                            vT += "       End Set" & vbNewLine
-                            vT += "   End Property" & vbNewLine
+                            vCode += "   Property " & vName & " as SharepointDAL.Field" & vbNewLine
+                            vCode += "       Get" & vbNewLine
+                            vCode += "           " & vName & " = p" & vName & vbNewLine
+                            vCode += "       End Get" & vbNewLine
+                            vCode += "       Set(ByVal value As SharepointDAL.Field)" & vbNewLine
+                            vCode += "           p" & vName & " = value" & vbNewLine
+                            vCode += "       End Set" & vbNewLine
+                            vCode += "   End Property" & vbNewLine
                         End If
                     End With
                 Next
 
         End Select
 
-        vT += "Sub New" & vbNewLine
-        vT += "   ListName=" & vQ & oMyList.Title & vQ & vbNewLine
-        vT += "   MyClass.InterfaceMode=" & mClass & vbNewLine
-        vT += "End Sub" & vbNewLine
-        vT += "End Class" & vbNewLine
-        vT += vbNewLine
+        vCode += "Sub New" & vbNewLine
+        vCode += "   ListName=" & vQ & oMyList.Title & vQ & vbNewLine
+        vCode += "   MyClass.InterfaceMode=" & vInterfaceMode & vbNewLine
+        vCode += "End Sub" & vbNewLine
+        vCode += "End Class" & vbNewLine
+        vCode += vbNewLine
 
 
-        TextBox1.Text = vT
+        TextBox1.Text = vCode
         oWeb.Dispose()
         oSite.Dispose()
 
