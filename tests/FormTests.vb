@@ -42,7 +42,7 @@ Public Class FormTests
         Next
     End Sub
 
-    ' D1, D2: the text boxes bound Number (upper, lower), Load fills the grid; an edited cell, a
+    ' The text boxes bound Number (upper, lower), Load fills the grid; an edited cell, a
     ' new row and a deleted row are saved by Update From DataTable, which shows 0 and no error.
     <Fact>
     Public Sub DevFormLoadsByNumberAndSavesGridChanges()
@@ -79,7 +79,7 @@ Public Class FormTests
         End Using
     End Sub
 
-    ' D3, D4: Button4 creates its list on the site; Batch Update, after a Load, inserts the items
+    ' Button4 creates its list on the site; Batch Update, after a Load, inserts the items
     ' 30001 to 100000 into TestList.
     <Fact>
     Public Sub DevFormCreatesAListAndBatchInserts()
@@ -99,7 +99,7 @@ Public Class FormTests
         End Using
     End Sub
 
-    ' D5: SP_Sedi_Lavoro.GetItems gives the items as a C_Sedi_Lavoro, UpdateItem saves a changed
+    ' SP_Sedi_Lavoro.GetItems gives the items as a C_Sedi_Lavoro, UpdateItem saves a changed
     ' Sede, and I_Sedi_Lavoro reads it back.
     <Fact>
     Public Sub SediLavoroExampleClassesReadAndUpdateTheList()
@@ -123,7 +123,7 @@ Public Class FormTests
         End Try
     End Sub
 
-    ' C1: Build writes a SharepointDAL.List class for Projects with one member per field the list
+    ' Build writes a SharepointDAL.List class for Projects with one member per field the list
     ' adds, plus ID and Title, in each option's form and InterfaceMode; every option's class
     ' compiles against SharepointDAL and Init binds all its members.
     <Fact>

@@ -1,6 +1,6 @@
-' Reading through SharepointDAL (jobs L1, L2, L3, L7, L9, L11, L13) on the stand-in's sample
-' site. Other test files write to the same store, so every assertion on TestList filters to
-' known numbers or titles, and nothing here writes.
+' Reading through SharepointDAL (binding, loading, DataTables, by ID, the SQL view, CAML text and
+' errors) on the stand-in's sample site. Other test files write to the same store, so every
+' assertion on TestList filters to known numbers or titles, and nothing here writes.
 Public Class ReadTests
     Private Const Url As String = "http://sharepoint.example"
     ' Bravo 150, Charlie 250, Delta 400, Echo 600, by Number.
@@ -66,7 +66,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L1_EveryInterfaceModeBindsItsMembers()
+    Public Sub EveryInterfaceModeBindsItsMembers()
         ' Public: the public Field fields, by name; Private: Field fields of any access.
         Dim pub As New TestList
         Assert.Equal(0, pub.Init(Url, ""))
@@ -87,7 +87,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L1_InitOverloadsAndEmptyListName()
+    Public Sub InitOverloadsAndEmptyListName()
         Dim spSite As New Microsoft.SharePoint.SPSite(Url)
         ' Init(web) on a sub-web, with _SPSite set.
         Dim k As New Tasks With {._SPSite = spSite}
@@ -120,7 +120,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L2_LoadAllWithCAMLQueryFilterOrderAndMoves()
+    Public Sub LoadAllWithCAMLQueryFilterOrderAndMoves()
         Dim t As New TestList
         Assert.Equal(0, t.Init(Url, ""))
         FilterRange(t)
@@ -151,7 +151,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L2_PagedLoadAllRaisesItemsLoadedPerPage()
+    Public Sub PagedLoadAllRaisesItemsLoadedPerPage()
         Dim t As New TestList With {.RowLimit = 2}
         Assert.Equal(0, t.Init(Url, ""))
         Dim pages As New List(Of String)
@@ -166,7 +166,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L2_ContentTypeFilterWithCAMLQueryAndCurrentItemValues()
+    Public Sub ContentTypeFilterWithCAMLQueryAndCurrentItemValues()
         Dim p As New Projects
         Assert.Equal(0, p.Init(Url, ""))
         Dim g As New SharepointDAL.WhereFields
@@ -201,7 +201,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L3_DataTableWithLookupAndUserColumnsAndDistinct()
+    Public Sub DataTableWithLookupAndUserColumnsAndDistinct()
         Dim p As New Projects With {.IncludeLookUpValuesInDataTable = True}
         Assert.Equal(0, p.Init(Url, ""))
         Dim r As DataRow = p.GetDataTable().Select("Title = 'Website'").Single()
@@ -223,7 +223,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L3_PagedDataTableStopsWhenCancelled()
+    Public Sub PagedDataTableStopsWhenCancelled()
         Dim t As New TestList With {.RowLimit = 2}
         Assert.Equal(0, t.Init(Url, ""))
         FilterRange(t)
@@ -243,7 +243,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L7_GetItemByIDAndByIDCAML()
+    Public Sub GetItemByIDAndByIDCAML()
         Dim t As New TestList
         Assert.Equal(0, t.Init(Url, ""))
         Assert.Equal(0, t.Query(ByTitle("Charlie")))
@@ -261,7 +261,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L9_SQLViewNamesColumnsByColNameAndTitle()
+    Public Sub SQLViewNamesColumnsByColNameAndTitle()
         Dim p As New Projects
         Assert.Equal(0, p.Init(Url, ""))
         Assert.Equal("SELECT ALLUSERDATA.nvarchar1 AS [Title],ALLUSERDATA.int1 AS [Main Site],ALLUSERDATA.int2 AS [Owner]," &
@@ -275,7 +275,7 @@ Public Class ReadTests
     End Function
 
     <Fact>
-    Public Sub L11_CAMLTextAndFieldsLookups()
+    Public Sub CAMLTextAndFieldsLookups()
         Dim num As New SharepointDAL.Field("Number", "Number", SharepointDAL.SPFieldType.Number)
         Dim title As New SharepointDAL.Field("Title", "Title", SharepointDAL.SPFieldType.Text)
         Dim range As String = Cond("Geq", "Number", "Number", "100") & Cond("Leq", "Number", "Number", "700")
@@ -334,7 +334,7 @@ Public Class ReadTests
     End Sub
 
     <Fact>
-    Public Sub L13_ErrorsAfterFailingCallsAndDispose()
+    Public Sub ErrorsAfterFailingCallsAndDispose()
         Dim t As New TestList With {.RowLimit = 1}
         Assert.NotEqual(0, t.InitByListUrl(Url & "/Lists/NoSuchList"))
         Assert.Equal(1, t.ErrorCode)

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The write jobs of SharepointDAL (L4 write, L5 documents, L6 folders, L8 permissions, L10 form
-''' binding, L12 Web): each write is made through the library and seen by a later, separate read.
+''' The writes of SharepointDAL (items, documents, folders, permissions, form binding and
+''' Web): each write is made through the library and seen by a later, separate read.
 ''' The store is shared by the whole test run, so every test writes only items, documents, folders
 ''' and lists of its own (titles that begin with a fresh tag) and deletes its items in Finally.
 ''' </summary>
@@ -114,7 +114,7 @@ Public Class WriteTests
         Return System.Text.Encoding.UTF8.GetBytes(Text)
     End Function
 
-    ' L4: AddNew + values + Update, then Update of the current item; a new query sees both.
+    ' AddNew + values + Update, then Update of the current item; a new query sees both.
     <Fact>
     Public Sub AddNewAndUpdateOfCurrentItem_AreReadBackByANewQuery()
         Dim tag As String = NewTag()
@@ -141,7 +141,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: AddNew after a load starts blank, so only the values set are saved; after Update the
+    ' AddNew after a load starts blank, so only the values set are saved; after Update the
     ' fields hold the new item, its ID included.
     <Fact>
     Public Sub AddNewAfterALoad_SavesOnlyItsOwnValues_AndUpdateReadsTheNewItemBack()
@@ -162,7 +162,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: AddNew(folder) creates the folder chain and saves the item there; a later AddNew() is at the root.
+    ' AddNew(folder) creates the folder chain and saves the item there; a later AddNew() is at the root.
     <Fact>
     Public Sub AddNewWithFolder_SavesTheItemInThatFolder()
         Dim tag As String = NewTag()
@@ -188,7 +188,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: Undo reloads the current item's values; in add state it also leaves the add state, so a
+    ' Undo reloads the current item's values; in add state it also leaves the add state, so a
     ' following Update writes nothing new, and the saved items stay.
     <Fact>
     Public Sub Undo_RestoresTheCurrentItem_AndInAddStateDropsTheAdd()
@@ -212,7 +212,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: Delete removes the current item, deletes nothing in add state; DeleteAll removes only the loaded items.
+    ' Delete removes the current item, deletes nothing in add state; DeleteAll removes only the loaded items.
     <Fact>
     Public Sub DeleteAndDeleteAll_RemoveOnlyTheLoadedItems()
         Dim tag As String = NewTag()
@@ -241,7 +241,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: UpdateFromDataTable saves a modified, an added and a deleted row of a GetDataTable table.
+    ' UpdateFromDataTable saves a modified, an added and a deleted row of a GetDataTable table.
     <Fact>
     Public Sub UpdateFromDataTable_SavesModifiedAddedAndDeletedRows()
         Dim tag As String = NewTag()
@@ -270,7 +270,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: a modified row saves its user column; once an added row is saved the add state ends, so
+    ' A modified row saves its user column; once an added row is saved the add state ends, so
     ' Delete removes the current item, the one just added.
     <Fact>
     Public Sub UpdateFromDataTable_SavesAUserColumn_AndEndsTheAddState()
@@ -304,7 +304,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L2: moving from an item with a lookup and a multi-value lookup to one with neither gives empty
+    ' Moving from an item with a lookup and a multi-value lookup to one with neither gives empty
     ' lookup texts.
     <Fact>
     Public Sub MoveNext_ToAnItemWithoutLookups_GivesEmptyLookupTexts()
@@ -329,7 +329,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L11: a CAMLQuery value holding "&" and "<" finds the item stored with that text.
+    ' A CAMLQuery value holding "&" and "<" finds the item stored with that text.
     <Fact>
     Public Sub CAMLQuery_WithAValueToEscape_FindsItsItem()
         Dim tag As String = NewTag()
@@ -351,7 +351,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L4: a value the column cannot take makes Update return the error, leave the add state and save nothing.
+    ' A value the column cannot take makes Update return the error, leave the add state and save nothing.
     <Fact>
     Public Sub Update_WithAValueTheColumnCannotTake_ReportsTheErrorAndSavesNothing()
         Dim tag As String = NewTag()
@@ -369,7 +369,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L5 + L6: upload (OverWrite off and on), read back, rename in its folder, replace the content,
+    ' Upload (OverWrite off and on), read back, rename in its folder, replace the content,
     ' copy to another folder, move to a folder, Update(True) with and without content.
     <Fact>
     Public Sub Document_UploadRenameUpdateCopyAndMove_AreReadBackByNewQueries()
@@ -430,7 +430,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L5: AddNew(source file, dest) uploads the file's content; a missing source file is an error.
+    ' AddNew(source file, dest) uploads the file's content; a missing source file is an error.
     <Fact>
     Public Sub AddNewFromFile_UploadsItsContent_AndAMissingFileIsAnError()
         Dim tag As String = NewTag()
@@ -456,7 +456,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L6: CreateFolder of a nested path on a list; MoveToFolder fails before it and succeeds after.
+    ' CreateFolder of a nested path on a list; MoveToFolder fails before it and succeeds after.
     <Fact>
     Public Sub CreateFolder_MakesANestedPathThatMoveToFolderCanUse()
         Dim name As String = NewTag()
@@ -486,7 +486,7 @@ Public Class WriteTests
         Assert.StartsWith("Lists/" & name & "/a/b/", r._SPListItem.Url)
     End Sub
 
-    ' L8: Set then RemoveItemLevelPermissions leave the item with unique assignments of that user only;
+    ' Set then RemoveItemLevelPermissions leave the item with unique assignments of that user only;
     ' Remove on an inheriting item breaks inheritance first; an unknown user throws and changes nothing.
     <Fact>
     Public Sub ItemLevelPermissions_LeaveOnlyTheKeptUsersAssignments()
@@ -524,7 +524,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L10: ReadFormControls fills the fields for AddNew + Update; WriteFormControls shows the saved item.
+    ' ReadFormControls fills the fields for AddNew + Update; WriteFormControls shows the saved item.
     <Fact>
     Public Sub FormControls_AreReadIntoANewItemAndWrittenFromTheSavedOne()
         Dim tag As String = NewTag()
@@ -563,7 +563,7 @@ Public Class WriteTests
         End Try
     End Sub
 
-    ' L10: WriteFormControls(True) blanks the bound controls; after ClearBoundControls nothing is written.
+    ' WriteFormControls(True) blanks the bound controls; after ClearBoundControls nothing is written.
     <Fact>
     Public Sub WriteFormControlsEmpty_BlanksControls_AndClearBoundControlsUnbinds()
         Dim p As New Projects
@@ -585,7 +585,7 @@ Public Class WriteTests
         Assert.False(active.Checked)
     End Sub
 
-    ' L12: Web.CreateList makes a list that List.Init binds and writes to; a second list of that
+    ' Web.CreateList makes a list that List.Init binds and writes to; a second list of that
     ' title and an unknown site are errors.
     <Fact>
     Public Sub WebCreateList_GivesAListThatInitBinds_AndADuplicateTitleIsAnError()
